@@ -1,0 +1,29 @@
+Public Class Tab_ArtikelOMD_Types
+    Inherits Tab_ArtikelOMD_Types_Base
+
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    Public Sub New(ByVal _ID As Int32)
+        MyBase.New(_ID)
+    End Sub
+
+    ''' <summary>
+    ''' Returns an empty string when no row matches or the lookup throws.
+    ''' </summary>
+    Public Shared Function getBeschreibung(ByVal sTypeName As String, ByVal sCode As String) As String
+        Dim sFN As String = ""
+        Try
+            Dim oType As New Tab_ArtikelOMD_Types
+            ' Quotes are doubled so a quote inside either value stays within its string literal.
+            oType.ReadByFilter("TypeName = '" & Replace(sTypeName, "'", "''") & "' and Code = '" & Replace(sCode, "'", "''") & "'", "")
+            If oType.NoMatch = False Then
+                sFN = oType.Beschreibung
+            End If
+        Catch ex As Exception
+        End Try
+        Return sFN
+    End Function
+
+End Class
