@@ -267,7 +267,7 @@ Public Class Cmd00_Start
                     ' The integer is assigned to the enum without range checking, so an undefined
                     ' value is passed through to AddAttach.
                     Dim confo As PN_Tools.DynaPDF.TConformanceType = c_int(cEinst.FileArgs(7))
-                    res = cmd1.AddAttach(sFilePdf, sFileSave, sFileAttach, confo, cEinst.FileArgs(8))
+                    res = cmd1.AddAttach(sFilePdf, sFileAttach, sFileSave, confo, cEinst.FileArgs(8))
                     res.write()
                 Case "PDF_GetAttach"
                     Dim sFilePdf As String = cEinst.FileArgs(4)

@@ -78,7 +78,9 @@ Public Class Cmd03_UploadWCF
                 fileToSend.User = mUser
                 fileToSend.Info = Now.ToString
                 fileToSend.ArtikelAbw = ""
-                fileToSend.FileByteStream = mFileStream
+                Dim uploadStreamWithProgress As New StreamWithProgress(mFileStream)
+                AddHandler uploadStreamWithProgress.ProgressChanged, AddressOf uploadStreamWithProgress_ProgressChanged
+                fileToSend.FileByteStream = uploadStreamWithProgress
                 client.UploadFile(fileToSend)
 
             End Using

@@ -310,6 +310,7 @@ Public Class Cmd07_OMD
                 Dim FirstDoc = True
 
                 Dim xSave = New Tab_ArtikelOMD(sIdentNr)
+                xSave.LfKennz = sLFKennz
 
                 Dim sInhalt As String
 

@@ -155,10 +155,8 @@ Public Class frmStart
                 Case "SendMail_Exchange365"
 
                 Case "SendMail_SMTP"
-                    Dim cCmd As New Cmd04_SendMail()
-                    ' Takes ten fields, indexes 4 to 13.
-                    cCmd.sendMail_SMTP(cEinst.FileArgs(4), cEinst.FileArgs(5), cEinst.FileArgs(6), cEinst.FileArgs(7), cEinst.FileArgs(8), cEinst.FileArgs(9), cEinst.FileArgs(10), cEinst.FileArgs(11), cEinst.FileArgs(12), cEinst.FileArgs(13))
-                    Dim r As pnToolsResult = cCmd.res
+                    ' Takes twelve fields, indexes 4 to 15.
+                    Dim r As pnToolsResult = Cmd04_SendMail.SendMail_SMTP(cEinst.FileArgs(4), cEinst.FileArgs(5), cEinst.FileArgs(6), cEinst.FileArgs(7), cEinst.FileArgs(8), cEinst.FileArgs(9), cEinst.FileArgs(10), cEinst.FileArgs(11), cEinst.FileArgs(12), cEinst.FileArgs(13), cEinst.FileArgs(14), cEinst.FileArgs(15))
                     r.write()
 
             End Select
@@ -264,7 +262,7 @@ Public Class frmStart
     ''' </summary>
     Private Sub BackgroundWorker1_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorker1.DoWork
         Try
-            Call Start()
+            Call Cmd00_Start.Start(cEinst.FileArgs)
 
         Catch ex As Exception
             msgError(ex)

@@ -1,0 +1,133 @@
+-- PNTools: tables of the jobs for MySQL mode (MariaDB). One database per DB group, named as the
+-- group in lower case (DB.getConnMySQL). Load: mysql -uroot < schema.sql
+
+CREATE DATABASE IF NOT EXISTS hwini;
+CREATE DATABASE IF NOT EXISTS material;
+CREATE DATABASE IF NOT EXISTS `set`;
+CREATE DATABASE IF NOT EXISTS adressen;
+CREATE DATABASE IF NOT EXISTS bestell;
+
+-- == AREA: CORE ==
+USE hwini;
+CREATE TABLE IF NOT EXISTS ini (
+  ID INT AUTO_INCREMENT PRIMARY KEY,
+  Grp VARCHAR(50) NOT NULL DEFAULT '',
+  Var VARCHAR(100) NOT NULL DEFAULT '',
+  Wert TEXT
+);
+CREATE TABLE IF NOT EXISTS StdrdWerte (
+  Feld VARCHAR(100) NOT NULL PRIMARY KEY,
+  Wert TEXT
+);
+
+
+-- == AREA: SEPA ==
+USE bestell;
+CREATE TABLE IF NOT EXISTS LfZahlAuftragSepa (
+  ID INT AUTO_INCREMENT PRIMARY KEY,
+  Art INT NOT NULL DEFAULT 1,
+  AG_Name_1 VARCHAR(70) NOT NULL DEFAULT '',
+  AG_Name_2 VARCHAR(70) NOT NULL DEFAULT '',
+  AG_IBAN VARCHAR(34) NOT NULL DEFAULT '',
+  AG_BIC VARCHAR(11) NOT NULL DEFAULT '',
+  PmtInfId VARCHAR(35) NOT NULL DEFAULT '',
+  DatAusfuehrung DATE NULL,
+  CdtrId VARCHAR(35) NOT NULL DEFAULT '',
+  LcCode VARCHAR(4) NOT NULL DEFAULT '',
+  SeqType VARCHAR(4) NOT NULL DEFAULT ''
+);
+CREATE TABLE IF NOT EXISTS LfZahlAuftragSepaPos (
+  ID INT AUTO_INCREMENT PRIMARY KEY,
+  ParentID INT NOT NULL DEFAULT 0,
+  PmtId VARCHAR(35) NOT NULL DEFAULT '',
+  Betrag_EUR DECIMAL(15,2) NOT NULL DEFAULT 0,
+  Name VARCHAR(70) NOT NULL DEFAULT '',
+  PmtIBAN VARCHAR(34) NOT NULL DEFAULT '',
+  PmtBIC VARCHAR(11) NOT NULL DEFAULT '',
+  VZ VARCHAR(140) NOT NULL DEFAULT '',
+  MndtId VARCHAR(35) NOT NULL DEFAULT '',
+  MndtDt DATE NULL,
+  StatusInfo VARCHAR(255) NOT NULL DEFAULT '',
+  Success INT NOT NULL DEFAULT 0,
+  INDEX (ParentID)
+);
+-- == AREA: OMD ==
+USE adressen;
+CREATE TABLE IF NOT EXISTS LF (
+  LFNr INT NOT NULL PRIMARY KEY,
+  Kennzeichen VARCHAR(10) NOT NULL DEFAULT '',
+  KundenNr VARCHAR(50) NOT NULL DEFAULT '',
+  OMD_Support TINYINT(1) NOT NULL DEFAULT 0,
+  OMD_Url VARCHAR(250) NOT NULL DEFAULT '',
+  OMD_UrlToken VARCHAR(250) NOT NULL DEFAULT '',
+  OMD_LFGrp VARCHAR(50) NOT NULL DEFAULT '',
+  OMD_Client_ID VARCHAR(250) NOT NULL DEFAULT '',
+  OMD_Client_Secret VARCHAR(250) NOT NULL DEFAULT ''
+);
+USE material;
+CREATE TABLE IF NOT EXISTS Artikel (
+  IdentNr VARCHAR(20) NOT NULL PRIMARY KEY,
+  ArtikelNr VARCHAR(50), LfKennz VARCHAR(10), Grp VARCHAR(20), Kurztext1 VARCHAR(40), Kurztext2 VARCHAR(40),
+  Langtext LONGTEXT, BruttoPreis DOUBLE DEFAULT 0, NettoPreis DOUBLE DEFAULT 0, Rabatt DOUBLE DEFAULT 0,
+  PE DOUBLE DEFAULT 0, VPE DOUBLE DEFAULT 0, EK DOUBLE DEFAULT 0, Aufschlag DOUBLE DEFAULT 0, VK2 DOUBLE DEFAULT 0,
+  VKInclMwSt DOUBLE DEFAULT 0, KzKasse TINYINT(1) DEFAULT 0, Stand DATE NULL
+);
+USE `set`;
+CREATE TABLE IF NOT EXISTS ArtikelOMD (
+  `IdentNr` VARCHAR(20) NOT NULL PRIMARY KEY,
+  `LfKennz` VARCHAR(10), `gtin` VARCHAR(20), `manufacturerId` VARCHAR(50), `manufacturerIdType` VARCHAR(20),
+  `manufacturerPid` VARCHAR(50), `supplierPid` VARCHAR(50), `basic` LONGTEXT, `additional` LONGTEXT,
+  `prices` LONGTEXT, `descriptions` LONGTEXT, `logistics` LONGTEXT, `sparepartlists` LONGTEXT, `pictures` LONGTEXT,
+  `documents` LONGTEXT, `GetTime_basic` DATETIME NULL, `GetTime_additional` DATETIME NULL,
+  `GetTime_prices` DATETIME NULL, `GetTime_descriptions` DATETIME NULL, `GetTime_logistics` DATETIME NULL,
+  `GetTime_sparepartlists` DATETIME NULL, `GetTime_pictures` DATETIME NULL, `GetTime_documents` DATETIME NULL,
+  `bas_productType` VARCHAR(255), `bas_startOfValidity` VARCHAR(30), `bas_productShortDescr` VARCHAR(255),
+  `bas_priceOnDemand` TINYINT(1) DEFAULT 0, `add_minOrderQuantity` DOUBLE DEFAULT 0, `add_minOrderUnit` VARCHAR(20),
+  `pri_listPrice` DOUBLE DEFAULT 0, `pri_listPrice_basis` DOUBLE DEFAULT 0, `pri_listPrice_ME` VARCHAR(20),
+  `pri_rrp` DOUBLE DEFAULT 0, `pri_rrp_basis` DOUBLE DEFAULT 0, `pri_rrp_ME` VARCHAR(20),
+  `pri_netPrice` DOUBLE DEFAULT 0, `pri_netPrice_basis` DOUBLE DEFAULT 0, `pri_netPrice_ME` VARCHAR(20),
+  `des_shorttext1` VARCHAR(255), `des_shorttext2` VARCHAR(255), `des_productDescr` LONGTEXT,
+  `des_marketingText` LONGTEXT
+);
+CREATE TABLE IF NOT EXISTS ArtikelOMD_Types (
+  `ID` INT AUTO_INCREMENT PRIMARY KEY,
+  `TypeName` VARCHAR(50) NOT NULL DEFAULT '', `Code` VARCHAR(20) NOT NULL DEFAULT '', `Beschreibung` VARCHAR(255) NOT NULL DEFAULT '',
+  INDEX (`TypeName`, `Code`)
+);
+CREATE TABLE IF NOT EXISTS ArtikelOMDPictures (
+  `GUID` VARCHAR(36) NOT NULL PRIMARY KEY,
+  `IdentNr` VARCHAR(20), `url` VARCHAR(255), `urlThumbnail` VARCHAR(255), `type` VARCHAR(20), `use` VARCHAR(20),
+  `substituteId` TINYINT(1) DEFAULT 0, `description` VARCHAR(255), `sortOrder` INT DEFAULT 0, `size` INT DEFAULT 0,
+  `filename` VARCHAR(255), `OMDTime` DATETIME NULL, `DateiEndung` VARCHAR(10), `BildID` INT DEFAULT 0,
+  INDEX (`IdentNr`)
+);
+CREATE TABLE IF NOT EXISTS ArtikelOMDDocuments (
+  `GUID` VARCHAR(36) NOT NULL PRIMARY KEY,
+  `IdentNr` VARCHAR(20), `url` VARCHAR(255), `urlThumbnail` VARCHAR(255), `type` VARCHAR(20),
+  `substituteId` TINYINT(1) DEFAULT 0, `description` VARCHAR(255), `sortOrder` INT DEFAULT 0, `size` INT DEFAULT 0,
+  `filename` VARCHAR(255), `OMDTime` DATETIME NULL, `DateiEndung` VARCHAR(10), `DateiNr` INT DEFAULT 0,
+  INDEX (`IdentNr`)
+);
+CREATE TABLE IF NOT EXISTS ArtikelOMDPackagingUnit (
+  `GUID` VARCHAR(36) NOT NULL PRIMARY KEY,
+  `IdentNr` VARCHAR(20), `packagingType` VARCHAR(50), `quantity` VARCHAR(50), `gtin` VARCHAR(20),
+  `measureA` DOUBLE DEFAULT 0, `unitA` VARCHAR(10), `measureB` DOUBLE DEFAULT 0, `unitB` VARCHAR(10),
+  `measureC` DOUBLE DEFAULT 0, `unitC` VARCHAR(10), `weight` DOUBLE DEFAULT 0, `weightUnit` VARCHAR(10),
+  INDEX (`IdentNr`)
+);
+USE material;
+CREATE TABLE IF NOT EXISTS Bilder (
+  `ID` INT AUTO_INCREMENT PRIMARY KEY,
+  `BildGrp` VARCHAR(40), `BildName` VARCHAR(40), `BildNameUser` VARCHAR(50), `Bild` LONGBLOB NULL,
+  `BildPfad` VARCHAR(250), `BildType` VARCHAR(10), `KzExtern` TINYINT(1) DEFAULT 0, `Beschreibung` TEXT,
+  `Size` DOUBLE DEFAULT 0, `KzSync` TINYINT(1) DEFAULT 0
+);
+CREATE TABLE IF NOT EXISTS ArtikelBilder (
+  `ID` INT AUTO_INCREMENT PRIMARY KEY,
+  `IdentNr` VARCHAR(20), `BildID` INT DEFAULT 0, `BildSize` DOUBLE DEFAULT 0
+);
+CREATE TABLE IF NOT EXISTS DokumentDateien (
+  `ID` INT AUTO_INCREMENT PRIMARY KEY,
+  `DokGrp` VARCHAR(40), `IdentNr` VARCHAR(20), `DokIndex` VARCHAR(255), `DateiName` VARCHAR(40),
+  `DateiPfad` VARCHAR(250), `DateiType` VARCHAR(10), `Bemerkung` TEXT, `Size` DOUBLE DEFAULT 0, `Datum` DATETIME NULL
+);
