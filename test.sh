@@ -71,5 +71,7 @@ timeout 1500 dotnet test tests/PNTools.Tests.vbproj -nologo --logger "console;ve
 rc=${PIPESTATUS[0]}
 set -e
 # The plain closing line: N passed, N failed
-sed -n 's/.*Failed: *\([0-9]*\), Passed: *\([0-9]*\).*/\2 passed, \1 failed/p' "$RUN/log/test.log" | tail -n 1
+passed=$(sed -n 's/^ *Passed: *\([0-9]*\)$/\1/p' "$RUN/log/test.log" | tail -n 1)
+failed=$(sed -n 's/^ *Failed: *\([0-9]*\)$/\1/p' "$RUN/log/test.log" | tail -n 1)
+echo "${passed:-0} passed, ${failed:-0} failed"
 exit "$rc"
