@@ -117,18 +117,3 @@ Public MustInherit Class Tab_ArtikelOMD_Types_Base
         Return Not NoMatch
     End Function
 End Class
-
-Friend Module modOMDPars
-    ''' <summary>
-    ''' Turns the "?" marks of a filter into @p0, @p1, ... for MySQL; a filter without values stays as it is.
-    ''' </summary>
-    Function Filter_MySQLPars(sFilter As String, vals() As Object) As String
-        If vals.Length = 0 Then Return sFilter
-        Dim parts = sFilter.Split("?"c)
-        Dim s As String = parts(0)
-        For i = 1 To parts.Length - 1
-            s &= "@p" & (i - 1) & parts(i)
-        Next
-        Return s
-    End Function
-End Module

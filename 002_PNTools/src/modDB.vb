@@ -475,6 +475,19 @@ Module modDB
         End Try
     End Function
 
+    ''' <summary>
+    ''' Turns the "?" marks of a filter into @p0, @p1, ... for MySQL; a filter without values stays as it is.
+    ''' </summary>
+    Public Function Filter_MySQLPars(sFilter As String, vals() As Object) As String
+        If vals.Length = 0 Then Return sFilter
+        Dim parts = sFilter.Split("?"c)
+        Dim s As String = parts(0)
+        For i = 1 To parts.Length - 1
+            s &= "@p" & (i - 1) & parts(i)
+        Next
+        Return s
+    End Function
+
     '----------- SETTEN -------------------
     Private Function SetTabINI(ByVal sGrp As String, _
                             ByVal sVar As String, _
