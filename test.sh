@@ -7,7 +7,7 @@ set -euo pipefail
 cd "$(dirname "$0")"
 ROOT=$(pwd)
 RUN=/tmp/pntools
-export MONO_IOMAP=all DISPLAY=:99 DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1
+export MONO_IOMAP=all DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1
 
 need=()
 for p in mono-complete libgdiplus xvfb xauth mariadb-server python3-pyftpdlib python3-aiosmtpd gcc; do
@@ -60,8 +60,13 @@ dotnet build stubs/StubServers/StubServers.vbproj -nologo -v q -o "$RUN/stubserv
 start omd 8091 mono "$RUN/stubservers/StubServers.exe" omd 8091 "$ROOT/stubs/StubServers/omd-data"
 start transfer 8092 mono "$RUN/stubservers/StubServers.exe" transfer 8092 "$RUN/transfer" pnuser pnpass
 
-# A display for the window
-if ! xdpyinfo -display :99 >/dev/null 2>&1 && [ ! -e /tmp/.X11-unix/X99 ]; then start xvfb - Xvfb :99 -screen 0 1024x768x24 -nolisten tcp; sleep 1; fi
+# A display for the window: Xvfb takes a free number and writes it to $RUN/display once it is ready
+rm -f "$RUN/display"
+start xvfb - Xvfb -displayfd 3 -screen 0 1024x768x24 -nolisten tcp 3>"$RUN/display"
+for _ in $(seq 1 60); do [ -s "$RUN/display" ] && break; sleep 0.5; done
+[ -s "$RUN/display" ] || { cat "$RUN/log/xvfb.log" >&2; exit 1; }
+export DISPLAY=":$(tr -d '[:space:]' <"$RUN/display")"
+echo "DISPLAY=$DISPLAY"
 
 [ "${1:-}" = --services ] && exit 0
 
