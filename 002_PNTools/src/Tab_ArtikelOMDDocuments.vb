@@ -209,37 +209,6 @@ Public Class Tab_ArtikelOMDDocuments
     ''' Removes all document rows of the article.
     ''' </summary>
     Public Function deleteByIdentNr(sIdentNr As String) As Boolean
-        Dim sFunc As String = "Function Tab_ArtikelOMDDocuments.deleteByIdentNr " & sIdentNr
-        Dim ret As Boolean = False
-        Try
-            If dbSet.IsMySQL Then
-                Using conn As MySqlConnection = dbSet.getConnMySQL()
-                    If Not IsNothing(conn) Then
-                        Using cmd As New MySqlCommand("DELETE FROM " & TableName & " WHERE `IdentNr` = @IdentNr", conn)
-                            cmd.Parameters.AddWithValue("@IdentNr", sIdentNr)
-                            conn.Open()
-                            cmd.ExecuteNonQuery()
-                            conn.Close()
-                            ret = True
-                        End Using
-                    End If
-                End Using
-            Else
-                Using conn As OleDb.OleDbConnection = dbSet.getConnOleDB()
-                    If Not IsNothing(conn) Then
-                        Using cmd As New OleDb.OleDbCommand("DELETE FROM " & TableName & " WHERE [IdentNr] = ?", conn)
-                            cmd.Parameters.Add("@IdentNr", OleDb.OleDbType.VarChar).Value = sIdentNr
-                            conn.Open()
-                            cmd.ExecuteNonQuery()
-                            conn.Close()
-                            ret = True
-                        End Using
-                    End If
-                End Using
-            End If
-        Catch ex As Exception
-            msgError(ex)
-        End Try
-        Return ret
+        Return Table_DeleteByIdentNr(dbSet, TableName, sIdentNr)
     End Function
 End Class

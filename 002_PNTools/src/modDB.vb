@@ -488,6 +488,43 @@ Module modDB
         Return s
     End Function
 
+    ''' <summary>
+    ''' Deletes all rows of the article sIdentNr from a table of the group's database, in the active backend.
+    ''' </summary>
+    Public Function Table_DeleteByIdentNr(ByVal db As DB, ByVal Table As String, ByVal sIdentNr As String) As Boolean
+        Dim cSource As String = "Function modDB.Table_DeleteByIdentNr " & Table & " " & sIdentNr
+        Table_DeleteByIdentNr = False
+        Try
+            If db.IsMySQL Then
+                Using conn As MySqlConnection = db.getConnMySQL()
+                    If Not IsNothing(conn) Then
+                        Using cmd As New MySqlCommand("DELETE FROM " & Table & " WHERE `IdentNr` = @IdentNr", conn)
+                            cmd.Parameters.AddWithValue("@IdentNr", sIdentNr)
+                            conn.Open()
+                            cmd.ExecuteNonQuery()
+                            conn.Close()
+                            Table_DeleteByIdentNr = True
+                        End Using
+                    End If
+                End Using
+            Else
+                Using conn As OleDbConnection = db.getConnOleDB()
+                    If Not IsNothing(conn) Then
+                        Using cmd As New OleDbCommand("DELETE FROM " & Table & " WHERE [IdentNr] = ?", conn)
+                            cmd.Parameters.Add("@IdentNr", OleDbType.VarChar).Value = sIdentNr
+                            conn.Open()
+                            cmd.ExecuteNonQuery()
+                            conn.Close()
+                            Table_DeleteByIdentNr = True
+                        End Using
+                    End If
+                End Using
+            End If
+        Catch ex As Exception
+            msgError(ex)
+        End Try
+    End Function
+
     '----------- SETTEN -------------------
     Private Function SetTabINI(ByVal sGrp As String, _
                             ByVal sVar As String, _
