@@ -18,6 +18,9 @@ Public Class CoreTests
         Dim r = RunJob("RTF", "RTF_2AccHTMLPlainText", BaseDir & "b.rtf", BaseDir & "b.txt")
         Assert.Equal("OK", r(0))
         Assert.StartsWith("<div>Hallo Welt</div>" & vbCrLf & "<div>Zeile 2</div>", File.ReadAllText(BaseDir & "b.txt"))
+        File.WriteAllText(BaseDir & "b2.rtf", "{\rtf1\ansi{\fonttbl{\f0 Arial;}}\f0 a < b & c > d\par}")
+        RunJob("RTF", "RTF_2AccHTMLPlainText", BaseDir & "b2.rtf", BaseDir & "b2.txt")
+        Assert.StartsWith("<div>a &lt; b &amp; c &gt; d</div>", File.ReadAllText(BaseDir & "b2.txt"))
     End Sub
 
     <Fact>

@@ -46,6 +46,11 @@ Public Class FtpMailTests
         Assert.Equal(Encoding.UTF8.GetBytes(sText), File.ReadAllBytes(sRemote & "up.txt"))
         Assert.Equal({"OK", "up.txt"}, Ftp("FTP_Delete", "up.txt"))
         Assert.False(File.Exists(sRemote & "up.txt"))
+        ' a binary file goes up byte for byte
+        Dim bytes As Byte() = {0, 255, 196, 10, 128, 13}
+        File.WriteAllBytes(sLocal & "up.bin", bytes)
+        Assert.Equal("OK", Ftp("FTP_Upload", "up.bin", sLocal)(0))
+        Assert.Equal(bytes, File.ReadAllBytes(sRemote & "up.bin"))
     End Sub
 
     <Fact>
@@ -63,6 +68,8 @@ Public Class FtpMailTests
         Assert.Contains(vbLf & "Hallo, anbei die Rechnung." & vbLf, sMail)
         Assert.Contains("filename=anhang.txt", sMail)
         Assert.Contains(Convert.ToBase64String(Encoding.UTF8.GetBytes("Anhang: Größe")), sMail)
+        ' the attachment is released once the mail is sent
+        File.Open(BaseDir & "anhang.txt", FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
         ' a To list with an empty entry; the password not encrypted (the server takes only "mailpass")
         For Each a In {({"a@example.org;", sPwd}), ({"a@example.org", "mailpass"})}
             r = RunJob("SendMail", "SendMail_SMTP", "127.0.0.1", "mailuser", a(1), "2525", "False", "buero@example.org", "Büro",

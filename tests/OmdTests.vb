@@ -71,6 +71,9 @@ Public Class OmdTests
         Assert.EndsWith(".jpg", sPfad)
         Assert.True(File.Exists(DataDir & "Bilder/" & sPfad.Replace("\", "/")))
         Assert.Equal("1", Value("material", "SELECT COUNT(*) FROM ArtikelBilder WHERE IdentNr = 'OMDT2' AND BildID = @p0", iBild))
+        ' a second download keeps the picture and its link
+        Assert.Equal("True", RunJob("OMD", "OMD_GetPicture", "901", sGuid)(5))
+        Assert.Equal(iBild.ToString(), Value("set", "SELECT BildID FROM ArtikelOMDPictures WHERE GUID = @p0", sGuid))
     End Sub
 
     <Fact>
@@ -82,6 +85,8 @@ Public Class OmdTests
         Assert.Equal("True", r(5))
         Dim iDatei = CInt(Value("set", "SELECT DateiNr FROM ArtikelOMDDocuments WHERE GUID = @p0", sGuid))
         Assert.Equal("OMDT3|Datenblatt", Value("material", "SELECT CONCAT_WS('|', IdentNr, DokIndex) FROM DokumentDateien WHERE ID = @p0", iDatei))
+        Assert.Equal("True", RunJob("OMD", "OMD_GetDocument", "901", sGuid)(5))
+        Assert.Equal(iDatei.ToString(), Value("set", "SELECT DateiNr FROM ArtikelOMDDocuments WHERE GUID = @p0", sGuid))
     End Sub
 
     <Fact>

@@ -52,7 +52,8 @@ Public Class SepaTests
     <Fact>
     Public Sub Ausgeben_BadIban_StopsLoop()
         Dim id As Integer
-        Ausgeben(2, "las.xml", id, {"Meier", 5, IBAN2}, {"Falsch", 6, "DE00370400440532013000"}, {"Schulze", 7, IBAN1})
+        Dim r = Ausgeben(2, "las.xml", id, {"Meier", 5, IBAN2}, {"Falsch", 6, "DE00370400440532013000"}, {"Schulze", 7, IBAN1})
+        Assert.Equal({"Error", "20"}, {r(0), r(1)})
         Assert.Equal("erfolgreich|0;20|99;|-1", PosStates(id))
         Dim doc = XDocument.Load(BaseDir & "las.xml")
         Dim ns = doc.Root.Name.Namespace

@@ -94,6 +94,7 @@ Public Class Einst
             End If
 
         Catch ex As Exception
+            msgError(ex)
         End Try
 
         Return bReturn

@@ -92,6 +92,7 @@ Public Class Cmd01_SEPA
                         pmkfPos.Success = 99
                         pmkfPos.Update()
                         bResult = False
+                        sError = CStr(CInt(xmlSepa.ErrCode))
                         Exit For
                     End If
                 Next

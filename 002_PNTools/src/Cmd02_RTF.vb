@@ -55,6 +55,7 @@ Public Class Cmd02_RTF
                     RTF_2PlainTextU &= vbNewLine & rtbLines(i)
                 End If
             Next
+            rtb.Dispose()
             Res.par0 = "OK"
         Catch ex As Exception
             Res.par0 = "Error"
@@ -70,11 +71,12 @@ Public Class Cmd02_RTF
 
             Dim rtbLines() As String = rtb.Lines
             For i As Integer = 0 To rtbLines.Count - 1
-                ' Example: line "Total" becomes "<div>Total</div>". The line text is inserted
-                ' unchanged.
-                sLine = "<div>" & rtbLines(i) & "</div>"
+                ' Example: line "a < b" becomes "<div>a &lt; b</div>". "&", "<" and ">" are written
+                ' as entities; all other text is inserted unchanged.
+                sLine = "<div>" & Replace(Replace(Replace(rtbLines(i), "&", "&amp;"), "<", "&lt;"), ">", "&gt;") & "</div>"
                 RTF_2AccHtmlPlainTextU = str_sNLs(RTF_2AccHtmlPlainTextU, sLine, 0)
             Next
+            rtb.Dispose()
             Res.par0 = "OK"
         Catch ex As Exception
             Res.par0 = "Error"

@@ -81,7 +81,15 @@ Public Class Cmd03_UploadWCF
                 Dim uploadStreamWithProgress As New StreamWithProgress(mFileStream)
                 AddHandler uploadStreamWithProgress.ProgressChanged, AddressOf uploadStreamWithProgress_ProgressChanged
                 fileToSend.FileByteStream = uploadStreamWithProgress
-                client.UploadFile(fileToSend)
+                ' The channel is closed after the call, or aborted when the call fails.
+                Dim channel = CType(client, ServiceModel.ICommunicationObject)
+                Try
+                    client.UploadFile(fileToSend)
+                    channel.Close()
+                Catch
+                    channel.Abort()
+                    Throw
+                End Try
 
             End Using
 

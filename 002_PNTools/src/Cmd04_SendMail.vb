@@ -60,6 +60,9 @@ Public Class Cmd04_SendMail
             End If
 
             smtp.Send(mm)
+            ' Releases the attachment files and the SMTP connection.
+            mm.Attachments.Dispose()
+            smtp.Dispose()
 
             res.par0 = "OK"
             ' On success par1 carries the send time in the current culture's format.

@@ -25,10 +25,10 @@ Public Class Cmd05_FTP
             ftpRequest.Credentials = New NetworkCredential(sFtpBenutzer, sFtpPasswort)
             ftpRequest.Method = WebRequestMethods.Ftp.ListDirectory
             If mSSL = True Then ftpRequest.EnableSsl = True
-            Dim ftpResponse = CType(ftpRequest.GetResponse(), FtpWebResponse)
-            Dim ftpStream = ftpResponse.GetResponseStream()
-            Dim reader = New StreamReader(ftpStream)
-            Dim sList As String = reader.ReadToEnd()
+            Dim sList As String
+            Using ftpResponse = CType(ftpRequest.GetResponse(), FtpWebResponse), reader = New StreamReader(ftpResponse.GetResponseStream())
+                sList = reader.ReadToEnd()
+            End Using
             ' ".." must be removed before ".": otherwise removing "." & CrLf from ".." & CrLf
             ' would leave a stray "." glued to the next name.
             sList = sList.Replace(".." & vbCrLf, "")
@@ -132,36 +132,36 @@ Public Class Cmd05_FTP
             ftpRequest.Method = WebRequestMethods.Ftp.DownloadFile
             ftpRequest.Credentials = New NetworkCredential(sFtpBenutzer, sFtpPasswort)
 
-            Dim ftpResponse = CType(ftpRequest.GetResponse(), FtpWebResponse)
-            Dim responseStream = ftpResponse.GetResponseStream()
+            Using ftpResponse = CType(ftpRequest.GetResponse(), FtpWebResponse), responseStream = ftpResponse.GetResponseStream()
 
-            ' If the old local file cannot be removed, the download is skipped and returns False.
-            File_Delete(sPCPath & sFtpDatei)
-            If File_isExist(sPCPath & sFtpDatei) = False Then
+                ' If the old local file cannot be removed, the download is skipped and returns False.
+                File_Delete(sPCPath & sFtpDatei)
+                If File_isExist(sPCPath & sFtpDatei) = False Then
 
-                Dim fs As New FileStream(sPCPath & sFtpDatei, FileMode.Create)
-                Dim readCount As Integer = 0
-                ' VB array bounds are inclusive, so this buffer holds 2049 bytes.
-                Dim buffer(2048) As Byte
+                    Using fs As New FileStream(sPCPath & sFtpDatei, FileMode.Create)
+                        Dim readCount As Integer = 0
+                        ' VB array bounds are inclusive, so this buffer holds 2049 bytes.
+                        Dim buffer(2048) As Byte
 
-                While (True)
-                    readCount = responseStream.Read(buffer, 0, buffer.Length)
-                    If readCount = 0 Then
-                        Exit While
+                        While (True)
+                            readCount = responseStream.Read(buffer, 0, buffer.Length)
+                            If readCount = 0 Then
+                                Exit While
+                            End If
+                            fs.Write(buffer, 0, readCount)
+                        End While
+                    End Using
+
+
+                    '-- Check    
+                    If File_isExist(sPCPath & sFtpDatei) Then
+                        FTP_Download_File = True
+                        ' The remote file is deleted only after the local copy exists.
+                        If bDeletBeiErfolg = True Then FTP_Delete_File(sFtpServer, sFtpBenutzer, sFtpPasswort, sFtpPath, sFtpDatei)
                     End If
-                    fs.Write(buffer, 0, readCount)
-                End While
-                fs.Close()
 
-
-                '-- Check    
-                If File_isExist(sPCPath & sFtpDatei) Then
-                    FTP_Download_File = True
-                    ' The remote file is deleted only after the local copy exists.
-                    If bDeletBeiErfolg = True Then FTP_Delete_File(sFtpServer, sFtpBenutzer, sFtpPasswort, sFtpPath, sFtpDatei)
                 End If
-
-            End If
+            End Using
 
         Catch ex As Exception
         End Try
@@ -214,13 +214,9 @@ Public Class Cmd05_FTP
             ftpRequest.Method = WebRequestMethods.Ftp.UploadFile
             ftpRequest.Credentials = New NetworkCredential(sFtpBenutzer, sFtpPasswort)
 
-            Dim bytes As Byte()
-            ' The file is read as text and sent as UTF-8 bytes, not as its raw bytes.
-            Using sr As New StreamReader(sPCPath & sFtpDatei)
-                bytes = Encoding.UTF8.GetBytes(sr.ReadToEnd)
-            End Using
+            ' The file is sent as its raw bytes.
+            Dim bytes As Byte() = File.ReadAllBytes(sPCPath & sFtpDatei)
 
-            ' The length is the encoded byte count, e.g. "ä" counts as 2 bytes.
             ftpRequest.ContentLength = bytes.Length
             Using requestStream = ftpRequest.GetRequestStream()
                 requestStream.Write(bytes, 0, bytes.Length)
@@ -273,10 +269,9 @@ Public Class Cmd05_FTP
             If mSSL = True Then ftpRequest.EnableSsl = True
             ftpRequest.Method = WebRequestMethods.Ftp.DeleteFile
             ftpRequest.Credentials = New NetworkCredential(sFtpBenutzer, sFtpPasswort)
-            Dim ftpResponse = CType(ftpRequest.GetResponse(), FtpWebResponse)
-            Dim ftpStream = ftpResponse.GetResponseStream()
-            Dim reader = New StreamReader(ftpStream)
-            Dim line As String = reader.ReadToEnd()
+            Using ftpResponse = CType(ftpRequest.GetResponse(), FtpWebResponse), reader = New StreamReader(ftpResponse.GetResponseStream())
+                Dim line As String = reader.ReadToEnd()
+            End Using
             ' Counts as deleted once the server responds; the response body is ignored.
             FTP_Delete_File = True
 

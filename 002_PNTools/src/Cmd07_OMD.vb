@@ -179,14 +179,17 @@ Public Class Cmd07_OMD
 
                         Res = File_Download2(tabP.url, sKunde, sZFile)
                         If File_isExist(sZFile) Then
-                            ' BildID is written back to the picture record before the article link
-                            ' is inserted with it.
-                            tabP.BildID = Tab_Bilder.Import(sZFile, tabP.IdentNr, tabP.description, "Import OMD")
-                            tabP.Update()
-                            Dim tabB = New Tab_ArtikelBilder
-                            tabB.BildID = tabP.BildID
-                            tabB.IdentNr = tabP.IdentNr
-                            tabB.Insert()
+                            ' A picture that was imported before keeps its image and article link.
+                            If tabP.BildID = 0 Then
+                                ' BildID is written back to the picture record before the article
+                                ' link is inserted with it.
+                                tabP.BildID = Tab_Bilder.Import(sZFile, tabP.IdentNr, tabP.description, "Import OMD")
+                                tabP.Update()
+                                Dim tabB = New Tab_ArtikelBilder
+                                tabB.BildID = tabP.BildID
+                                tabB.IdentNr = tabP.IdentNr
+                                tabB.Insert()
+                            End If
 
                             Res.isOK = True
                         End If
@@ -267,9 +270,12 @@ Public Class Cmd07_OMD
                                 sIndex = tabP.TypeBeschreibung
                             End If
 
-                            tabP.DateiNr = Tab_DokumentDateien.ImportArtikelDoc(sZFile, sIndex, tabP.IdentNr, "Import OMD", "")
+                            ' A document that was imported before keeps its entry.
+                            If tabP.DateiNr = 0 Then
+                                tabP.DateiNr = Tab_DokumentDateien.ImportArtikelDoc(sZFile, sIndex, tabP.IdentNr, "Import OMD", "")
 
-                            tabP.Update()
+                                tabP.Update()
+                            End If
 
                             Res.isOK = True
                         End If
@@ -748,7 +754,8 @@ Public Class Cmd07_OMD
     Function getData(sArtikelNr As String, sDatapackage As String, sConsumerID As String, sFileAdd As String, ByRef sRetJson As String) As pnToolsResult
         Dim Res As New pnToolsResult
         Try
-            Dim sZFile As String = cEinst.PathTemp & "OMD_Daten_" & sFileAdd & ".json"
+            ' The "|" between the data packages is not allowed in a file name.
+            Dim sZFile As String = cEinst.PathTemp & "OMD_Daten_" & Replace(sFileAdd, "|", "_") & ".json"
 
             Dim isOK = False
 

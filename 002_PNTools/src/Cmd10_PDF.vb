@@ -50,6 +50,7 @@ Public Class Cmd10_PDF
             Else
                 Res.isOK = True
             End If
+            CPDF.CloseFile()
             CPDF = Nothing
 
 
@@ -64,8 +65,8 @@ Public Class Cmd10_PDF
         Dim Res As New pnToolsResult
         Try
             Dim CConv As New CConvToPDFA
-            If CConv.ConvertFile(DynaPDF.TConformanceType.ctPDFA_3b, sFilePDFIn, sFilePDFOut) Then
-
+            If CConv.ConvertFile(ConformanceType, sFilePDFIn, sFilePDFOut) Then
+                Res.isOK = True
             End If
 
             CConv = Nothing
@@ -87,34 +88,38 @@ Public Class Cmd10_PDF
             Dim sDesc = ""
             Dim bResult As Boolean = False
             Dim CPDF As New CPDF()
-            CPDF.SetOnErrorProc(New DynaPDF.TErrorProc(AddressOf PDFError))
-            CPDF.CreateNewPDF(sFileOut)
-            CPDF.SetImportFlags(DynaPDF.TImportFlags.ifImportAll Or DynaPDF.TImportFlags.ifImportAsPage)
-            CPDF.SetImportFlags2(DynaPDF.TImportFlags2.if2UseProxy)
-            CPDF.OpenImportFile(sFilePDF, DynaPDF.TPwdType.ptOpen, "")
-            CPDF.ImportPDFFile(1, 1.0, 1.0)
-            Dim AtCount As Integer = CPDF.GetEmbeddedFileCount()
-            ' Each embedded file is written to its own GUID-named temp file, but only the last
-            ' one's path, name and description are returned. Earlier files stay in PathTemp.
-            ' bResult is set if any file was written.
-            For i As Integer = 0 To AtCount - 1
-                If i > -1 Then
+            ' The instance is closed and the temporary PDF deleted also when an error is thrown.
+            Try
+                CPDF.SetOnErrorProc(New DynaPDF.TErrorProc(AddressOf PDFError))
+                CPDF.CreateNewPDF(sFileOut)
+                CPDF.SetImportFlags(DynaPDF.TImportFlags.ifImportAll Or DynaPDF.TImportFlags.ifImportAsPage)
+                CPDF.SetImportFlags2(DynaPDF.TImportFlags2.if2UseProxy)
+                CPDF.OpenImportFile(sFilePDF, DynaPDF.TPwdType.ptOpen, "")
+                CPDF.ImportPDFFile(1, 1.0, 1.0)
+                Dim AtCount As Integer = CPDF.GetEmbeddedFileCount()
+                ' Each embedded file is written to its own GUID-named temp file, but only the last
+                ' one's path, name and description are returned. Earlier files stay in PathTemp.
+                ' bResult is set if any file was written.
+                For i As Integer = 0 To AtCount - 1
+                    If i > -1 Then
 
-                    Dim fs = New DynaPDF.TPDFFileSpec
-                    If CPDF.GetEmbeddedFile(i, fs, True) Then
-                        sAttachName = c_str(fs.FileName)
-                        Dim sExt = File_GetExt(sAttachName)
-                        sFileAttach = cEinst.PathTemp & GUID_Create() & "." & sExt
-                        sDesc = fs.Desc
-                        File_Write(sFileAttach, fs.Buffer)
-                        If File_isExist(sFileAttach) Then
-                            bResult = True
+                        Dim fs = New DynaPDF.TPDFFileSpec
+                        If CPDF.GetEmbeddedFile(i, fs, True) Then
+                            sAttachName = c_str(fs.FileName)
+                            Dim sExt = File_GetExt(sAttachName)
+                            sFileAttach = cEinst.PathTemp & GUID_Create() & "." & sExt
+                            sDesc = fs.Desc
+                            File_Write(sFileAttach, fs.Buffer)
+                            If File_isExist(sFileAttach) Then
+                                bResult = True
+                            End If
                         End If
                     End If
-                End If
-            Next
-            CPDF.CloseFile()
-            File_Delete(sFileOut)
+                Next
+            Finally
+                CPDF.CloseFile()
+                File_Delete(sFileOut)
+            End Try
             CPDF = Nothing
             ' par2 holds the temp path, par3 the name stored in the PDF and par4 its description.
             ' Nothing here deletes the temp file.

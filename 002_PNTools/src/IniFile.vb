@@ -65,7 +65,7 @@ Optional ByVal BufferSize As Integer = 1024) As String
 
         Try
             Result = WritePrivateProfileString(Section, Key, Value, Me.FileHw2000INI)
-            Succ = (Result = 0)
+            Succ = (Result <> 0)
 
         Catch ex As Exception
             Call msgError(ex)
@@ -80,7 +80,7 @@ Optional ByVal BufferSize As Integer = 1024) As String
         Try
             ' A null value makes WritePrivateProfileString delete the key instead of writing it.
             Result = WritePrivateProfileString(Section, Key, vbNullString, Me.FileHw2000INI)
-            Succ = (Result = 0)
+            Succ = (Result <> 0)
 
         Catch ex As Exception
             Call msgError(ex)
@@ -94,7 +94,7 @@ Optional ByVal BufferSize As Integer = 1024) As String
 
         Try
             Result = DeletePrivateProfileSection(Section, 0, 0, Me.FileHw2000INI)
-            Succ = (Result = 0)
+            Succ = (Result <> 0)
         Catch ex As Exception
             Call msgError(ex)
         End Try

@@ -373,7 +373,7 @@ Public MustInherit Class Tab_ArtikelBilder_Base
         Return bRück
     End Function
     ''' <summary>
-    ''' This picks database and connection from dbSet, while reads and writes use dbMaterial.
+    ''' Like reads and writes, this picks database and connection from dbMaterial.
     ''' sFilter becomes the WHERE clause as is and may remove many rows; an empty filter gives
     ''' invalid SQL and returns False.
     ''' </summary>
@@ -381,7 +381,7 @@ Public MustInherit Class Tab_ArtikelBilder_Base
         Dim sFN As String = "Function Tab_ArtikelBilder.DeleteByFilter "
         DeleteByFilter = False
         Try
-            If dbSet.IsMySQL = True Then
+            If dbMaterial.IsMySQL = True Then
                 DeleteByFilter = DeleteByFilterMySQL(sFilter)
             Else
                 DeleteByFilter = DeleteByFilterAccess(sFilter)
@@ -400,7 +400,7 @@ Public MustInherit Class Tab_ArtikelBilder_Base
         DeleteByFilterAccess = False
         Try
 
-            Dim conn = dbSet.getConnOleDB()
+            Dim conn = dbMaterial.getConnOleDB()
             If IsNothing(conn) = False Then
                 Using conn
                     Dim cmdStr As String = "Delete from " & TableName & " where " & sFilter
@@ -433,7 +433,7 @@ Public MustInherit Class Tab_ArtikelBilder_Base
         DeleteByFilterMySQL = False
         Try
 
-            Dim conn = dbSet.getConnMySQL()
+            Dim conn = dbMaterial.getConnMySQL()
             If IsNothing(conn) = False Then
                 Using conn
                     Dim cmdStr As String = "Delete  from " & TableName & " where " & sFilter

@@ -63,7 +63,8 @@ Public MustInherit Class Tab_ArtikelBilderList_Base
                 SQL = SQL & " ORDER BY " & sOrderBy
             End If
 
-            Call Fill_MySQL_U(SQL)
+            Fill_MySQL = Fill_MySQL_U(SQL)
+            OK = Fill_MySQL
         Catch ex As Exception
             msgError(ex)
         End Try
@@ -123,7 +124,8 @@ Public MustInherit Class Tab_ArtikelBilderList_Base
                 SQL = SQL & " ORDER BY " & sOrderBy
             End If
 
-            Call Fill_Access_U(SQL)
+            Fill_Access = Fill_Access_U(SQL)
+            OK = Fill_Access
         Catch ex As Exception
             msgError(ex)
         End Try

@@ -45,10 +45,8 @@ Public MustInherit Class Tab_ArtikelOMDPackagingUnit_Base
     Dim sMSG As String = "Function Tab_ArtikelOMDPackagingUnit.Read " & _GUID
     Try
       GUID = _GUID
-      ' Single quotes are doubled so the GUID cannot end the literal. For example, a'b becomes
-      ' GUID = 'a''b'.
-      Dim sFilter As String = "GUID = '" & Replace(GUID, "'", "''") & "'"
-      ReadByFilter(sFilter)
+      ' The GUID goes in as a parameter, so no character of it can end the condition.
+      ReadByFilter("GUID = ?", "", {GUID})
     Catch ex As Exception
       msgError(ex)
     End Try
@@ -58,16 +56,17 @@ Public MustInherit Class Tab_ArtikelOMDPackagingUnit_Base
 
   ''' <summary>
   ''' sFilter is a raw SQL condition and sOrderBy a raw ORDER BY list, both appended as text. With
-  ''' an empty filter, the first row of the whole table is read.
+  ''' an empty filter, the first row of the whole table is read. Each "?" in sFilter takes the next
+  ''' of vals as a parameter.
   ''' </summary>
-  Public Function ReadByFilter(ByVal sFilter As String, Optional sOrderBy As String = "") As Boolean
+  Public Function ReadByFilter(ByVal sFilter As String, Optional sOrderBy As String = "", Optional vals() As Object = Nothing) As Boolean
     Dim sMSG As String = "Function Tab_ArtikelOMDPackagingUnit.ReadByFilter " & sFilter
 
     Try
       If dbSet.IsMySQL Then
-        ReadByFilterMySQL(sFilter, sOrderBy)
+        ReadByFilterMySQL(sFilter, sOrderBy, If(vals, {}))
       Else
-        ReadByFilterAccess(sFilter, sOrderBy)
+        ReadByFilterAccess(sFilter, sOrderBy, If(vals, {}))
       End If
     Catch ex As Exception
       msgError(ex)
@@ -75,7 +74,7 @@ Public MustInherit Class Tab_ArtikelOMDPackagingUnit_Base
     Return Not NoMatch
   End Function
 
-  Private Function ReadByFilterAccess(ByVal sFilter As String, Optional sOrderBy As String = "") As Boolean
+  Private Function ReadByFilterAccess(ByVal sFilter As String, sOrderBy As String, vals() As Object) As Boolean
     Dim sMSG As String = "Function Tab_ArtikelOMDPackagingUnit.ReadByFilterAccess " & sFilter
     Try
       ' NoMatch is set before any work, so a missing connection, a failed query or zero rows all
@@ -96,6 +95,9 @@ Public MustInherit Class Tab_ArtikelOMDPackagingUnit_Base
           End If
           If Len(sOrderBy) Then sSQL &= " ORDER BY " & sOrderBy
           Using cmd As New OleDb.OleDbCommand(sSQL, conn)
+            For Each v In vals
+              cmd.Parameters.AddWithValue("?", v)
+            Next
             Try
               conn.Open()
               Dim rst = cmd.ExecuteReader
@@ -132,7 +134,7 @@ Public MustInherit Class Tab_ArtikelOMDPackagingUnit_Base
     Return Not NoMatch
   End Function
 
-  Private Function ReadByFilterMySQL(ByVal sFilter As String, Optional sOrderBy As String = "") As Boolean
+  Private Function ReadByFilterMySQL(ByVal sFilter As String, sOrderBy As String, vals() As Object) As Boolean
     Dim sMSG As String = "Function Tab_ArtikelOMDPackagingUnit.Read " & GUID
     Try
       NoMatch = True
@@ -142,10 +144,13 @@ Public MustInherit Class Tab_ArtikelOMDPackagingUnit_Base
           Dim sSQL As String = "SELECT * FROM " & TableName
           If Len(sFilter) Then
             sFilter = Replace(sFilter, "*", "%")
-            sSQL &= " WHERE " & sFilter
+            sSQL &= " WHERE " & Filter_MySQLPars(sFilter, vals)
           End If
           If Len(sOrderBy) Then sSQL &= " ORDER BY " & sOrderBy
           Using cmd As New MySql.Data.MySqlClient.MySqlCommand(sSQL, conn)
+            For i = 0 To vals.Length - 1
+              cmd.Parameters.AddWithValue("@p" & i, vals(i))
+            Next
             Try
               conn.Open()
               Dim rst = cmd.ExecuteReader

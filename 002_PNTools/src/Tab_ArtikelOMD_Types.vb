@@ -16,8 +16,8 @@ Public Class Tab_ArtikelOMD_Types
         Dim sFN As String = ""
         Try
             Dim oType As New Tab_ArtikelOMD_Types
-            ' Quotes are doubled so a quote inside either value stays within its string literal.
-            oType.ReadByFilter("TypeName = '" & Replace(sTypeName, "'", "''") & "' and Code = '" & Replace(sCode, "'", "''") & "'", "")
+            ' Both values go in as parameters, so no character of them can end the condition.
+            oType.ReadByFilter("TypeName = ? and Code = ?", "", sTypeName, sCode)
             If oType.NoMatch = False Then
                 sFN = oType.Beschreibung
             End If

@@ -88,7 +88,8 @@ Public MustInherit Class Tab_BilderList_Base
             ' active backend.
             If c_len(sFilter) Then SQL += " WHERE " & sFilter
             If Len(sOrderBy) Then SQL += " ORDER BY " & sOrderBy
-            Fill_MySQL_U(SQL)
+            iR = Fill_MySQL_U(SQL)
+            OK = iR
         Catch ex As Exception
             msgError(ex)
         End Try
@@ -119,7 +120,7 @@ Public MustInherit Class Tab_BilderList_Base
                         Tab_B.BildGrp = c_str(dr("BildGrp"))
                         Tab_B.BildName = c_str(dr("BildName"))
                         Tab_B.BildNameUser = c_str(dr("BildNameUser"))
-                        Tab_B.Bild = c_str(dr("Bild"))
+                        Tab_B.Bild = dr("Bild")
                         Tab_B.BildPfad = c_str(dr("BildPfad"))
                         Tab_B.BildType = c_str(dr("BildType"))
                         Tab_B.KzExtern = c_bool(dr("KzExtern"))
@@ -157,7 +158,8 @@ Public MustInherit Class Tab_BilderList_Base
             Dim SQL As String = "SELECT [ID], [BildGrp], [BildName], [BildNameUser], [Bild], [BildPfad], [BildType], [KzExtern], [Beschreibung], [Size], [KzSync]  FROM Bilder "
             If c_len(sFilter) Then SQL += " WHERE " & sFilter
             If Len(sOrderBy) Then SQL += " ORDER BY " & sOrderBy
-            Fill_Access_U(SQL)
+            iR = Fill_Access_U(SQL)
+            OK = iR
         Catch ex As Exception
             msgError(ex)
         End Try
@@ -185,7 +187,7 @@ Public MustInherit Class Tab_BilderList_Base
                         Tab_B.BildGrp = c_str(dr("BildGrp"))
                         Tab_B.BildName = c_str(dr("BildName"))
                         Tab_B.BildNameUser = c_str(dr("BildNameUser"))
-                        Tab_B.Bild = c_str(dr("Bild"))
+                        Tab_B.Bild = dr("Bild")
                         Tab_B.BildPfad = c_str(dr("BildPfad"))
                         Tab_B.BildType = c_str(dr("BildType"))
                         Tab_B.KzExtern = c_bool(dr("KzExtern"))

@@ -79,7 +79,7 @@ Public MustInherit Class Tab_Bilder_Base
                                 BildGrp = Col_Str(rdr, "BildGrp", 0)
                                 BildName = Col_Str(rdr, "BildName", 0)
                                 BildNameUser = Col_Str(rdr, "BildNameUser", 0)
-                                Bild = Col_Str(rdr, "Bild", 0)
+                                Bild = rdr("Bild")
                                 BildPfad = Col_Str(rdr, "BildPfad", 0)
                                 BildType = Col_Str(rdr, "BildType", 0)
                                 KzExtern = Col_bool(rdr, "KzExtern")
@@ -128,7 +128,7 @@ Public MustInherit Class Tab_Bilder_Base
                                 BildGrp = Col_Str(rdr, "BildGrp", 0)
                                 BildName = Col_Str(rdr, "BildName", 0)
                                 BildNameUser = Col_Str(rdr, "BildNameUser", 0)
-                                Bild = Col_Str(rdr, "Bild", 0)
+                                Bild = rdr("Bild")
                                 BildPfad = Col_Str(rdr, "BildPfad", 0)
                                 BildType = Col_Str(rdr, "BildType", 0)
                                 KzExtern = Col_bool(rdr, "KzExtern")
@@ -352,7 +352,7 @@ Public MustInherit Class Tab_Bilder_Base
         Dim sFunc As String = "Function Tab_Bilder.DeleteByFilter "
         Dim ret As Boolean = False
         Try
-            If dbSet.IsMySQL Then
+            If dbMaterial.IsMySQL Then
                 ret = DeleteByFilterMySQL(sFilter)
             Else
                 ret = DeleteByFilterAccess(sFilter)
@@ -368,7 +368,7 @@ Public MustInherit Class Tab_Bilder_Base
         Dim ret As Boolean = False
         Try
             Dim sql As String
-            Using conn As OleDb.OleDbConnection = dbSet.getConnOleDB()
+            Using conn As OleDb.OleDbConnection = dbMaterial.getConnOleDB()
                 If Not IsNothing(conn) Then
                     sql = "Delete from " & TableName & " where " & sFilter
                     Using cmd As OleDb.OleDbCommand = New OleDb.OleDbCommand(sql, conn)
@@ -396,7 +396,7 @@ Public MustInherit Class Tab_Bilder_Base
         Dim ret As Boolean = False
         Try
             Dim sql As String
-            Using conn As MySqlConnection = dbSet.getConnMySQL()
+            Using conn As MySqlConnection = dbMaterial.getConnMySQL()
                 If Not IsNothing(conn) Then
                     sql = "Delete  from " & TableName & " where " & sFilter
                     Using cmd As New MySqlCommand(sql, conn)

@@ -107,7 +107,7 @@ Module modDB
                 cmd.Parameters.Add("@" & sFldname, MySqlDbType.Date).Value = DBNull.Value
             Else
                 ' Only the time of day is passed; the date part of dateValue is dropped.
-                cmd.Parameters.Add("@" & sFldname, MySqlDbType.Date).Value = dateValue.TimeOfDay
+                cmd.Parameters.Add("@" & sFldname, MySqlDbType.Time).Value = dateValue.TimeOfDay
             End If
             CmdPars_AddTime_versuch = True
         Catch ex As Exception

@@ -34,10 +34,9 @@ Module modSonst
                 If FI.Exists Then
                     If FI.Length > 2097152 Then 'Dateigröße>2MB? Neue Datei anlegen ...
                         ' 2097152 is 2 x 1024 x 1024, i.e. 2 MB. The full file is renamed with
-                        ' today's date in front of its name, and Error.txt starts fresh below. If
-                        ' that name already exists, MoveTo throws and the outer Catch drops this
-                        ' entry.
-                        Dim newFileName As String = FI.DirectoryName & "\" & Format(Now, "yyyy-MM-dd") & "_" & FI.Name
+                        ' the date and time in front of its name, so a second rotation on the same
+                        ' day gets a name of its own, and Error.txt starts fresh below.
+                        Dim newFileName As String = FI.DirectoryName & "\" & Format(Now, "yyyy-MM-dd_HHmmss") & "_" & FI.Name
                         FI.MoveTo(newFileName)
                     End If
                 End If

@@ -123,7 +123,8 @@ Module modXmlHelper
                         ' posBracket is 10, so Mid takes 3 characters, "123".
                         Dim Txt As String = Mid(str, 7, posBracket - 7)
                         Dim millis As Long = c_lng(Txt)
-                        getChildNode_date = New DateTime(millis)
+                        ' The number counts milliseconds since 1970-01-01.
+                        getChildNode_date = New DateTime(1970, 1, 1).AddMilliseconds(millis)
                         ' Any result after 2100-01-01 is replaced by the 1900-01-01 default.
                         If getChildNode_date > New Date(2100, 1, 1) Then
                             getChildNode_date = New Date(1900, 1, 1)

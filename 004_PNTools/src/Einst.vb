@@ -89,8 +89,8 @@ Public Class Einst
                 sAction = ""
                 DebugModus = True
             Else
-                ' A file with fewer than four fields throws here. The empty Catch swallows it, and
-                ' the function returns False with whatever fields were already set.
+                ' A file with fewer than four fields throws here. The Catch reports it, and the
+                ' function returns False with whatever fields were already set.
                 PathTemp = FileArgs(0)
                 PathHandwerk = FileArgs(1)
                 sGruppe = FileArgs(2)
@@ -101,7 +101,7 @@ Public Class Einst
             If Len(sAction) Then ret = True
 
         Catch ex As Exception
-
+            msgError(ex)
         End Try
         Return ret
     End Function

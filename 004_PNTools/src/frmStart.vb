@@ -73,7 +73,7 @@ Public Class frmStart
             ' SEPA actions read parameters from index 5 on, while the other groups start at 4.
             Select Case cEinst.sAction
                 Case "SEPA_GetIBAN"
-                    Msg.Text = "IBAN ermitteln ..."
+                    msgInfo("IBAN ermitteln ...")
                     ' A request with too few fields throws here. The exception is caught below and
                     ' r.write is skipped.
                     r = cCmd.SEPA_GetIBAN(cEinst.FileArgs(5), cEinst.FileArgs(6), c_int(cEinst.FileArgs(7)))
@@ -176,29 +176,29 @@ Public Class frmStart
 
             Select Case cEinst.sAction
                 Case "FTP_Dir"
-                    Msg.Text = "FTP Verzeichnis lesen ..."
+                    msgInfo("FTP Verzeichnis lesen ...")
                     r = cCmd.FTP_Dir(cEinst.FileArgs(4), cEinst.FileArgs(5), cEinst.FileArgs(6), cEinst.FileArgs(7), cEinst.FileArgs(8))
                     r.write()
 
                 Case "FTP_Download"
-                    Msg.Text = "FTP Datei herunterladen ..."
+                    msgInfo("FTP Datei herunterladen ...")
                     ' CBool accepts "True", "False" or a numeric string. Any other text throws and
                     ' is caught below.
                     r = cCmd.FTP_Download(cEinst.FileArgs(4), cEinst.FileArgs(5), cEinst.FileArgs(6), cEinst.FileArgs(7), cEinst.FileArgs(8), cEinst.FileArgs(9), CBool(cEinst.FileArgs(10)))
                     r.write()
 
                 Case "FTP_Download_ByFilter"
-                    Msg.Text = "FTP Datei herunterladen ..."
+                    msgInfo("FTP Datei herunterladen ...")
                     r = cCmd.FTP_Download_ByFilter(cEinst.FileArgs(4), cEinst.FileArgs(5), cEinst.FileArgs(6), cEinst.FileArgs(7), cEinst.FileArgs(8), cEinst.FileArgs(9), CBool(cEinst.FileArgs(10)))
                     r.write()
 
                 Case "FTP_Upload"
-                    Msg.Text = "FTP Datei hochladen ..."
+                    msgInfo("FTP Datei hochladen ...")
                     r = cCmd.FTP_Upload(cEinst.FileArgs(4), cEinst.FileArgs(5), cEinst.FileArgs(6), cEinst.FileArgs(7), cEinst.FileArgs(8), cEinst.FileArgs(9))
                     r.write()
 
                 Case "FTP_Delete"
-                    Msg.Text = "FTP Datei löschen ..."
+                    msgInfo("FTP Datei löschen ...")
                     r = cCmd.FTP_Delete(cEinst.FileArgs(4), cEinst.FileArgs(5), cEinst.FileArgs(6), cEinst.FileArgs(7), cEinst.FileArgs(8))
                     r.write()
 
@@ -252,6 +252,7 @@ Public Class frmStart
             Msg.Text = r.par0 & vbCrLf & r.par1 & vbCrLf & r.par2
 
         Catch ex As Exception
+            Msg.Text = ex.ToString
         End Try
 
     End Sub
@@ -286,9 +287,9 @@ Public Class frmStart
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
         Try
 
-            ' Seconds is the seconds component only, so after 75 s the display shows 15.
+            ' The whole elapsed seconds, so after 75 s the display shows 75.
             Dim ts As TimeSpan = mStopwatch.Elapsed
-            Msg.Text = ProBar1_Text & vbCrLf & vbCrLf & ts.Seconds & " sek."
+            Msg.Text = ProBar1_Text & vbCrLf & vbCrLf & Int(ts.TotalSeconds) & " sek."
 
         Catch ex As Exception
             msgError(ex)
