@@ -163,10 +163,10 @@ Public Class Cmd00_Start
                 Case "Json_2Xml"
                     Dim sFileJson As String = cEinst.FileArgs(4)
                     Dim sFileXml As String = cEinst.FileArgs(5)
-                    Dim sFileInvalidRows As String = cEinst.FileArgs(6)
+                    Dim sRoot As String = cEinst.FileArgs(6)
                     ' The return value and cmd1.Res are set by Json_2Xml. Res is written on both
                     ' success and failure.
-                    Start06_Json = cmd1.Json_2Xml(sFileJson, sFileXml, sFileInvalidRows)
+                    Start06_Json = cmd1.Json_2Xml(sFileJson, sFileXml, sRoot)
                     res = cmd1.Res
                     res.write()
             End Select
@@ -184,24 +184,24 @@ Public Class Cmd00_Start
             Select Case cEinst.sAction
                 Case "OMD_GetByArtikelNr"
                     cEinst.Read_Weitere()
-                    Dim sHost As String = cEinst.FileArgs(4)
-                    Dim nr As String = cEinst.FileArgs(5)
-                    Dim sUser As String = cEinst.FileArgs(6)
-                    Dim sPWD As String = cEinst.FileArgs(7)
-                    Dim sMandant As String = cEinst.FileArgs(8)
-                    res = cmd1.OMD_GetByArtikelNr(sHost, nr, sUser, sPWD, sMandant)
+                    Dim sLFNr As String = cEinst.FileArgs(4)
+                    Dim sIdentNr As String = cEinst.FileArgs(5)
+                    Dim sArtikelNr As String = cEinst.FileArgs(6)
+                    Dim sDatapackage As String = cEinst.FileArgs(7)
+                    Dim sRetXmlFile As String = cEinst.FileArgs(8)
+                    res = cmd1.OMD_GetByArtikelNr(sLFNr, sIdentNr, sArtikelNr, sDatapackage, sRetXmlFile)
                     res.write()
                 Case "OMD_GetPicture"
                     cEinst.Read_Weitere()
-                    Dim sFileInv As String = cEinst.FileArgs(4)
-                    Dim sFileBmpOrPdf As String = cEinst.FileArgs(5)
-                    res = cmd1.OMD_GetPicture(sFileInv, sFileBmpOrPdf)
+                    Dim sLFNr As String = cEinst.FileArgs(4)
+                    Dim sPicGUID As String = cEinst.FileArgs(5)
+                    res = cmd1.OMD_GetPicture(sLFNr, sPicGUID)
                     res.write()
                 Case "OMD_GetDocument"
                     cEinst.Read_Weitere()
-                    Dim sHashData As String = cEinst.FileArgs(4)
-                    Dim sFilePdf As String = cEinst.FileArgs(5)
-                    res = cmd1.OMD_GetDocument(sHashData, sFilePdf)
+                    Dim sLFNr As String = cEinst.FileArgs(4)
+                    Dim sGUID As String = cEinst.FileArgs(5)
+                    res = cmd1.OMD_GetDocument(sLFNr, sGUID)
                     res.write()
                 ' Unsupported actions still produce a result, with the text in ErrorMsg.
                 Case Else

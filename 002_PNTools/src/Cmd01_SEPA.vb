@@ -212,9 +212,9 @@ Public Class Cmd01_SEPA
     Public Function TrimNullChar(ByVal sString As String) As String
         TrimNullChar = ""
         Try
-            Dim icount As Integer = 0
-            icount = InStr(sString, Chr(0))
-            If icount > 0 Then TrimNullChar = RTrim(Left(sString, icount - 1)) Else TrimNullChar = RTrim(sString)
+            Dim iPos As Integer = 0
+            iPos = InStr(sString, Chr(0))
+            If iPos > 0 Then TrimNullChar = RTrim(Left(sString, iPos - 1)) Else TrimNullChar = RTrim(sString)
         Catch ex As Exception
 
         End Try

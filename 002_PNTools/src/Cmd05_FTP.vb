@@ -41,10 +41,10 @@ Public Class Cmd05_FTP
                 Dim mItems As String() = Split(sList, ";")
                 sList = ""
                 For Each item In mItems
-                    Dim test = c_str(item)
+                    Dim sName = c_str(item)
                     ' This is a VB Like pattern, e.g. "*.xml".
-                    If test Like sFilter Then
-                        sList = str_sTrenners(sList, ";", test)
+                    If sName Like sFilter Then
+                        sList = str_sTrenners(sList, ";", sName)
                     End If
                 Next
             End If
@@ -182,12 +182,12 @@ Public Class Cmd05_FTP
 
             Dim mItems As String() = Split(sDateiliste, ";")
             Dim sList As String = ""
-            Dim sDatei As String = ""
+            Dim sStatus As String = ""
 
             For Each item In mItems
-                sDatei = FTP_Upload_File(sFtpServer, sFtpBenutzer, sFtpPasswort, sFtpPath, c_str(item), sPCPath)
+                sStatus = FTP_Upload_File(sFtpServer, sFtpBenutzer, sFtpPasswort, sFtpPath, c_str(item), sPCPath)
                 ' Each entry reads "name: status"; an empty status means the upload failed.
-                Dim sNew = c_str(item) & ": " & sDatei
+                Dim sNew = c_str(item) & ": " & sStatus
                 sList = str_sTrenners(sList, ";", sNew)
             Next
 

@@ -15,8 +15,8 @@ Public Class Cmd06_Json
             msgInfo("RTF_2PlainText ...")
 
             Dim sInhalt = File_ReadAllText(sFileJson)
-            Dim sJarr = JsonConvert.DeserializeXNode(sInhalt, sRoot).ToString
-            File_WriteAllText(sFileXml, sJarr, True)
+            Dim sXml = JsonConvert.DeserializeXNode(sInhalt, sRoot).ToString
+            File_WriteAllText(sFileXml, sXml, True)
 
             Json_2Xml = True
             Res.par0 = "OK"

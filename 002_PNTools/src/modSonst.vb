@@ -28,9 +28,9 @@ Module modSonst
 
     Public Sub WriteErrorLog(ex As Exception, ErrorMessage As String)
         Try
-            Dim AppPath As String = ApplicationPath() & "\Error.txt"
-            If Not AppPath = "" Then
-                Dim FI As New System.IO.FileInfo(AppPath)
+            Dim ErrorFilePath As String = ApplicationPath() & "\Error.txt"
+            If Not ErrorFilePath = "" Then
+                Dim FI As New System.IO.FileInfo(ErrorFilePath)
                 If FI.Exists Then
                     If FI.Length > 2097152 Then 'Dateigröße>2MB? Neue Datei anlegen ...
                         ' 2097152 is 2 x 1024 x 1024, i.e. 2 MB. The full file is renamed with
@@ -42,7 +42,7 @@ Module modSonst
                 End If
                 ' OpenOrCreate does not truncate the file, and the seek to the end turns every
                 ' write into an append.
-                Dim FS As New System.IO.FileStream(AppPath, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write)
+                Dim FS As New System.IO.FileStream(ErrorFilePath, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write)
                 Dim SW As New System.IO.StreamWriter(FS)
                 SW.BaseStream.Seek(0, System.IO.SeekOrigin.End)
                 SW.WriteLine()
