@@ -253,28 +253,28 @@ Public Class Cmd07_OMD
                 Res = getToken(sLFNr, sClient_id, sClient_secret, sUser, sPass, mToken)
                 If Len(mToken) > 0 Then
 
-                    Dim tabP As New Tab_ArtikelOMDDocuments(sGUID)
-                    If Not tabP.NoMatch Then
-                        Dim sZFile As String = cEinst.PathTemp & tabP.GUID & "." & tabP.DateiEndung
+                    Dim tabD As New Tab_ArtikelOMDDocuments(sGUID)
+                    If Not tabD.NoMatch Then
+                        Dim sZFile As String = cEinst.PathTemp & tabD.GUID & "." & tabD.DateiEndung
                         ' Documents are always saved with the .pdf extension, whatever DateiEndung
                         ' holds.
-                        sZFile = cEinst.PathTemp & tabP.GUID & ".pdf"
+                        sZFile = cEinst.PathTemp & tabD.GUID & ".pdf"
 
-                        Res = File_Download2(tabP.url, sKunde, sZFile)
+                        Res = File_Download2(tabD.url, sKunde, sZFile)
                         If File_isExist(sZFile) Then
 
                             ' The document index uses the description and falls back to the type
                             ' description.
-                            Dim sIndex As String = tabP.description
+                            Dim sIndex As String = tabD.description
                             If Len(sIndex) = 0 Then
-                                sIndex = tabP.TypeBeschreibung
+                                sIndex = tabD.TypeBeschreibung
                             End If
 
                             ' A document that was imported before keeps its entry.
-                            If tabP.DateiNr = 0 Then
-                                tabP.DateiNr = Tab_DokumentDateien.ImportArtikelDoc(sZFile, sIndex, tabP.IdentNr, "Import OMD", "")
+                            If tabD.DateiNr = 0 Then
+                                tabD.DateiNr = Tab_DokumentDateien.ImportArtikelDoc(sZFile, sIndex, tabD.IdentNr, "Import OMD", "")
 
-                                tabP.Update()
+                                tabD.Update()
                             End If
 
                             Res.isOK = True
@@ -1200,31 +1200,31 @@ Public Class Cmd07_OMD
     Function Copy_OMD2Artikel(sIdentNr) As pnToolsResult
         Dim Res As New pnToolsResult
         Try
-            Dim x = New Tab_ArtikelOMD(sIdentNr)
+            Dim tabOMD = New Tab_ArtikelOMD(sIdentNr)
 
-            If Not x.NoMatch Then
+            If Not tabOMD.NoMatch Then
                 Dim tab = New Tab_Artikel(sIdentNr)
 
                 ' Supplier mark and article number are set on new and existing articles alike.
-                tab.LfKennz = x.LfKennz
-                tab.ArtikelNr = x.supplierPid
+                tab.LfKennz = tabOMD.LfKennz
+                tab.ArtikelNr = tabOMD.supplierPid
 
                 ' Only new articles get group OMD, texts, PE and VPE of 1, and the markup from the
                 ' standard values. Existing articles keep their texts, PE, VPE and markup, and
                 ' only their prices are recalculated.
                 If tab.NoMatch Then
                     tab.Grp = "OMD"
-                    tab.Kurztext1 = x.des_shorttext1
-                    tab.Kurztext2 = x.des_shorttext2
-                    tab.Langtext = x.des_productDescr
+                    tab.Kurztext1 = tabOMD.des_shorttext1
+                    tab.Kurztext2 = tabOMD.des_shorttext2
+                    tab.Langtext = tabOMD.des_productDescr
                     If Len(tab.Kurztext1 & tab.Kurztext2) = 0 Then
-                        Dim sKText As String = x.bas_productShortDescr
+                        Dim sKText As String = tabOMD.bas_productShortDescr
                         tab.Kurztext1 = str_VorneTeilen(sKText, 40)
                         tab.Kurztext2 = str_VorneTeilen(sKText, 40)
                     End If
 
-                    tab.BruttoPreis = x.pri_listPrice
-                    tab.NettoPreis = x.pri_netPrice
+                    tab.BruttoPreis = tabOMD.pri_listPrice
+                    tab.NettoPreis = tabOMD.pri_netPrice
                     tab.Rabatt = r_rabattsatz(tab.BruttoPreis, tab.NettoPreis)
 
                     tab.PE = 1
@@ -1234,8 +1234,8 @@ Public Class Cmd07_OMD
                     tab.VK2 = r_VK(tab.EK, tab.Aufschlag)
 
                 Else
-                    tab.BruttoPreis = x.pri_listPrice
-                    tab.NettoPreis = x.pri_netPrice
+                    tab.BruttoPreis = tabOMD.pri_listPrice
+                    tab.NettoPreis = tabOMD.pri_netPrice
                     tab.Rabatt = r_rabattsatz(tab.BruttoPreis, tab.NettoPreis)
 
                     tab.EK = r_Netto2EK(tab.NettoPreis, tab.PE, tab.VPE)

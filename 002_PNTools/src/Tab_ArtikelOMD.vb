@@ -16,14 +16,14 @@ Public Class Tab_ArtikelOMD
 
     Public ReadOnly Property ProductTypeBeschreibung As String
         Get
-            Dim b As String = ""
+            Dim Ret As String = ""
             ' Any exception from the lookup is swallowed, so reading this property never
             ' throws and yields an empty string instead.
             Try
-                b = Tab_ArtikelOMD_Types.getBeschreibung("ProductType", Me.bas_productType)
+                Ret = Tab_ArtikelOMD_Types.getBeschreibung("ProductType", Me.bas_productType)
             Catch ex As Exception
             End Try
-            Return b
+            Return Ret
         End Get
     End Property
 

@@ -31,16 +31,16 @@ Public Class Tab_Bilder
             qB.BildType = modAf.File_GetExt(sQFilename)
             ' The original keeps its own extension plus the suffix "_Orig", for example a .png
             ' source becomes <guid>_Orig.png in today's folder.
-            Dim sQ As String = qB.ImagePath & qB.SubPath & qB.BildName & "_Orig." & qB.BildType
+            Dim sZ As String = qB.ImagePath & qB.SubPath & qB.BildName & "_Orig." & qB.BildType
 
 
-            If modAf.File_Copy(sQFilename, sQ) Then
+            If modAf.File_Copy(sQFilename, sZ) Then
 
                 'Verkleinern und nach Bilder kopieren
-                sQ = qB.ImagePath & qB.SubPath & qB.BildName & ".jpg"
+                sZ = qB.ImagePath & qB.SubPath & qB.BildName & ".jpg"
                 ' The reduced copy is made from the source file, not from the copied original, and
                 ' is always written as .jpg.
-                Cmd09_BMP.BMP_FileVerkleinern(sQFilename, sQ, 640)
+                Cmd09_BMP.BMP_FileVerkleinern(sQFilename, sZ, 640)
 
                 qB.BildNameUser = sBildnameUser
                 qB.BildGrp = sGrp
@@ -50,15 +50,15 @@ Public Class Tab_Bilder
                 ' the record.
                 qB.BildPfad = qB.SubPath & qB.BildName & ".jpg"
                 ' Size is that of the reduced JPEG, not of the original.
-                qB.Size = modAf.File_getSize_KB(sQ)
+                qB.Size = modAf.File_getSize_KB(sZ)
 
                 qB.Insert()
 
 
                 ' The new ID is looked up again through the unique GUID name after the insert.
-                Dim BNr As String = qB.BildName
+                Dim sName As String = qB.BildName
                 qB = New Tab_Bilder()
-                qB.ReadByFilter("Bildname = '" & BNr & "'", "")
+                qB.ReadByFilter("Bildname = '" & sName & "'", "")
                 If Not qB.NoMatch Then
                     iR = qB.ID
                 End If

@@ -47,21 +47,21 @@ Public MustInherit Class Tab_BilderList_Base
     ''' <returns>Boolean</returns>
     Public Function Fill(sFilter As String, Optional sOrderBy As String = "") As Boolean
         Dim sT As String = "Function Tab_BilderList.Fill "
-        Dim iR As Boolean = False
+        Dim bReturn As Boolean = False
         Try
 
             ' The backend is chosen on every call, so the MySQL and Access queries must keep the
             ' same column list.
             If dbMaterial.IsMySQL Then
-                iR = Fill_MySQL(sFilter, sOrderBy)
+                bReturn = Fill_MySQL(sFilter, sOrderBy)
             Else
-                iR = Fill_Access(sFilter, sOrderBy)
+                bReturn = Fill_Access(sFilter, sOrderBy)
             End If
 
         Catch ex As Exception
             msgError(ex)
         End Try
-        Return iR
+        Return bReturn
     End Function
 #Region "MySQL"
 
@@ -74,7 +74,7 @@ Public MustInherit Class Tab_BilderList_Base
     ''' <returns>Boolean</returns>
     Private Function Fill_MySQL(sFilter As String, Optional sOrderBy As String = "") As Boolean
         Dim sT As String = "Function Tab_BilderList.Fill " & sFilter
-        Dim iR As Boolean = False
+        Dim bReturn As Boolean = False
         Try
             OK = False
             ' Items is emptied first, so a repeated Fill replaces the list instead of appending to
@@ -88,12 +88,12 @@ Public MustInherit Class Tab_BilderList_Base
             ' active backend.
             If c_len(sFilter) Then SQL += " WHERE " & sFilter
             If Len(sOrderBy) Then SQL += " ORDER BY " & sOrderBy
-            iR = Fill_MySQL_U(SQL)
-            OK = iR
+            bReturn = Fill_MySQL_U(SQL)
+            OK = bReturn
         Catch ex As Exception
             msgError(ex)
         End Try
-        Return iR
+        Return bReturn
     End Function
     ''' <summary>
     ''' Füllt die Eigenschaften aus der DB, MySQL
@@ -102,7 +102,7 @@ Public MustInherit Class Tab_BilderList_Base
     ''' <returns>Boolean</returns>
     Public Function Fill_MySQL_U(SQL As String) As Boolean
         Dim sT As String = "Function Tab_BilderList.Fill_U "
-        Dim iR As Boolean = False
+        Dim bReturn As Boolean = False
         Try
 
             ' Rows are added to Items without clearing it first, so a direct call with custom SQL
@@ -130,13 +130,13 @@ Public MustInherit Class Tab_BilderList_Base
                         Items.Add(Tab_B)
                     Next
                     ' True once the query succeeded; an empty result gives True with no items.
-                    iR = True
+                    bReturn = True
                 End If
             End If
         Catch ex As Exception
             msgError(ex)
         End Try
-        Return iR
+        Return bReturn
     End Function
 #End Region
 #Region "Access"
@@ -150,7 +150,7 @@ Public MustInherit Class Tab_BilderList_Base
     ''' <returns>Boolean</returns>
     Private Function Fill_Access(sFilter As String, Optional sOrderBy As String = "") As Boolean
         Dim sT As String = "Function Tab_BilderList.Fill_Access " & sFilter
-        Dim iR As Boolean = False
+        Dim bReturn As Boolean = False
         Try
             OK = False
             Items.Clear()
@@ -158,12 +158,12 @@ Public MustInherit Class Tab_BilderList_Base
             Dim SQL As String = "SELECT [ID], [BildGrp], [BildName], [BildNameUser], [Bild], [BildPfad], [BildType], [KzExtern], [Beschreibung], [Size], [KzSync]  FROM Bilder "
             If c_len(sFilter) Then SQL += " WHERE " & sFilter
             If Len(sOrderBy) Then SQL += " ORDER BY " & sOrderBy
-            iR = Fill_Access_U(SQL)
-            OK = iR
+            bReturn = Fill_Access_U(SQL)
+            OK = bReturn
         Catch ex As Exception
             msgError(ex)
         End Try
-        Return iR
+        Return bReturn
     End Function
     ''' <summary>
     ''' Füllt die Eigenschaften aus der DB, Access
@@ -172,7 +172,7 @@ Public MustInherit Class Tab_BilderList_Base
     ''' <returns>Boolean</returns>
     Public Function Fill_Access_U(SQL As String) As Boolean
         Dim sT As String = "Function Tab_BilderList.Fill_Access_U "
-        Dim iR As Boolean = False
+        Dim bReturn As Boolean = False
         Try
 
 
@@ -196,13 +196,13 @@ Public MustInherit Class Tab_BilderList_Base
                         Tab_B.KzSync = c_bool(dr("KzSync"))
                         Items.Add(Tab_B)
                     Next
-                    iR = True
+                    bReturn = True
                 End If
             End If
         Catch ex As Exception
             msgError(ex)
         End Try
-        Return iR
+        Return bReturn
     End Function
 #End Region
 

@@ -21,7 +21,7 @@ Public Class Tab_LfZahlAuftragSepaPosList
     End Sub
 
     Public Function Fill(sFilter As String, Optional sOrderBy As String = "") As Boolean
-        Dim iR As Boolean = False
+        Dim bReturn As Boolean = False
         Try
             Items.Clear()
             Dim bMySQL As Boolean = dbBestell.IsMySQL
@@ -32,12 +32,12 @@ Public Class Tab_LfZahlAuftragSepaPosList
             Dim dt As New DataTable
             If bMySQL Then
                 Dim Conn As MySqlConnection = dbBestell.getConnMySQL()
-                If Not IsNothing(Conn) Then iR = DT_FromSQL_MySQL(Conn, dt, SQL, TAB_NAME_LfZahlAuftragSepaPos, TAB_NAME_LfZahlAuftragSepaPos)
+                If Not IsNothing(Conn) Then bReturn = DT_FromSQL_MySQL(Conn, dt, SQL, TAB_NAME_LfZahlAuftragSepaPos, TAB_NAME_LfZahlAuftragSepaPos)
             Else
                 Dim Conn As OleDbConnection = dbBestell.getConnOleDB()
-                If Not IsNothing(Conn) Then iR = DT_FromSQL_Access(Conn, dt, SQL, TAB_NAME_LfZahlAuftragSepaPos, TAB_NAME_LfZahlAuftragSepaPos)
+                If Not IsNothing(Conn) Then bReturn = DT_FromSQL_Access(Conn, dt, SQL, TAB_NAME_LfZahlAuftragSepaPos, TAB_NAME_LfZahlAuftragSepaPos)
             End If
-            If iR Then
+            If bReturn Then
                 For Each dr As DataRow In dt.Rows
                     Dim p = New Tab_LfZahlAuftragSepaPos()
                     p.ID = Col_int(dr, "ID")
@@ -54,11 +54,11 @@ Public Class Tab_LfZahlAuftragSepaPosList
                     Items.Add(p)
                 Next
             End If
-            OK = iR
+            OK = bReturn
         Catch ex As Exception
             msgError(ex)
         End Try
-        Return iR
+        Return bReturn
     End Function
 
 End Class
