@@ -12,7 +12,6 @@ Public Class frmStart
         Dim bReturn As Boolean = False
 
         Try
-            Dim bOK As Boolean = False
 
             ' Creating Einst parses the command line and request file. If that fails, sGruppe and
             ' sAction stay empty, no case matches, and the program just exits.

@@ -11,7 +11,6 @@ Public Class Cmd00_Start
         Start = False
         Dim cmd As New Cmd00_Start(args)
         Try
-            Dim bOK As Boolean = False
             ' A group that matches no case runs nothing and writes no result.
             Select Case cEinst.sGruppe
                 Case "SEPA" : cmd.Start01_SEPA()

@@ -28,7 +28,7 @@ Public Class Cmd01_SEPA
             Dim sPath As String = sSEPA_ExportPfad & sSEPA_Dateiname
             Dim xmlSepa As New SEPA()
             ' Errors from the SEPA object are reported as their numeric ErrCode turned into text.
-            If xmlSepa.CreateFile(sPath) = True Then bResult = True Else sError = CStr(CInt(xmlSepa.ErrCode))
+            If xmlSepa.CreateFile(sPath) = True Then bResult = True Else sError = CStr(xmlSepa.ErrCode)
 
             '- Header 
             If bResult Then
@@ -58,7 +58,7 @@ Public Class Cmd01_SEPA
                     If xmlSepa.FileInit(Art, AG_Name_1, AG_Name_2, AG_IBAN, AG_BIC, PmtInfId, DatAusfuehrung, CdtrId, LcCode, SeqType) Then
                         bResult = True
                     Else
-                        sError = CStr(CInt(xmlSepa.ErrCode))
+                        sError = CStr(xmlSepa.ErrCode)
                     End If
                 End If
 
@@ -88,11 +88,11 @@ Public Class Cmd01_SEPA
                         pmkfPos.Success = 0
                         pmkfPos.Update()
                     Else
-                        pmkfPos.StatusInfo = CStr(CInt(xmlSepa.ErrCode))
+                        pmkfPos.StatusInfo = CStr(xmlSepa.ErrCode)
                         pmkfPos.Success = 99
                         pmkfPos.Update()
                         bResult = False
-                        sError = CStr(CInt(xmlSepa.ErrCode))
+                        sError = CStr(xmlSepa.ErrCode)
                         Exit For
                     End If
                 Next

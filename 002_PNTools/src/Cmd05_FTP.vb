@@ -270,7 +270,7 @@ Public Class Cmd05_FTP
             ftpRequest.Method = WebRequestMethods.Ftp.DeleteFile
             ftpRequest.Credentials = New NetworkCredential(sFtpBenutzer, sFtpPasswort)
             Using ftpResponse = CType(ftpRequest.GetResponse(), FtpWebResponse), reader = New StreamReader(ftpResponse.GetResponseStream())
-                Dim line As String = reader.ReadToEnd()
+                reader.ReadToEnd()
             End Using
             ' Counts as deleted once the server responds; the response body is ignored.
             FTP_Delete_File = True

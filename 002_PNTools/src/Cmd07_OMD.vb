@@ -781,7 +781,7 @@ Public Class Cmd07_OMD
             ' status as ErrorMsg.
             If (resHttp.StatusCode = 200) Then
 
-                sRetJson = resHttp.Content.ToString
+                sRetJson = resHttp.Content
 
                 File_WriteAllText(sZFile, sRetJson, False)
 
@@ -964,8 +964,7 @@ Public Class Cmd07_OMD
                     ' renewed early. Example: expires_in 3600 gives now plus 3300 seconds. An
                     ' expires_in below 300 yields an expiry already in the past.
                     Dim dAblaufAT As Date = Date.Now.AddSeconds(c_lng(sRetExpTim) - 300)
-                    Dim sdAblaufAT As String = Format_DateTime(dAblaufAT)
-                    Tab_Stdrdwerte.setWert(sKey3, sdAblaufAT)
+                    Tab_Stdrdwerte.setWert(sKey3, Format_DateTime(dAblaufAT))
 
                 End If
             End If
@@ -1019,7 +1018,7 @@ Public Class Cmd07_OMD
 
             Status = resHttp.StatusCode
             If Status = 200 Then
-                Data = resHttp.Content.ToString
+                Data = resHttp.Content
 
                 File_WriteAllText(sZFileToken, Data, False)
 
@@ -1083,7 +1082,7 @@ Public Class Cmd07_OMD
 
             Status = resHttp.StatusCode
             If Status = 200 Then
-                Data = resHttp.Content.ToString
+                Data = resHttp.Content
 
                 File_WriteAllText(sZFileToken, Data, False)
 
@@ -1151,7 +1150,7 @@ Public Class Cmd07_OMD
 
             Status = resHttp.StatusCode
             If Status = 200 Then
-                Data = resHttp.Content.ToString
+                Data = resHttp.Content
 
                 File_WriteAllText(sZFileToken, Data, False)
 
@@ -1180,7 +1179,7 @@ Public Class Cmd07_OMD
                 resHttp = _client.Execute(_request)
                 Status = resHttp.StatusCode
                 If Status = 200 Then
-                    Data = resHttp.Content.ToString
+                    Data = resHttp.Content
 
                     File_WriteAllText(sZFileData, Data, False)
 

@@ -229,7 +229,7 @@ Public MustInherit Class Tab_ArtikelOMD_Base
                                 conn.Close()
                                 ret = True
                             Catch ex As Exception
-                                If conn.State <> 0 Then conn.Close()
+                                If conn.State <> ConnectionState.Closed Then conn.Close()
                                 msgError(ex)
                             End Try
                         End Using
@@ -288,7 +288,7 @@ Public MustInherit Class Tab_ArtikelOMD_Base
                                 conn.Close()
                                 ret = True
                             Catch ex As Exception
-                                If conn.State <> 0 Then conn.Close()
+                                If conn.State <> ConnectionState.Closed Then conn.Close()
                                 msgError(ex)
                             End Try
                         End Using

@@ -153,7 +153,7 @@ Public MustInherit Class Tab_Artikel_Base
                                 conn.Close()
                                 ret = True
                             Catch ex As Exception
-                                If conn.State <> 0 Then conn.Close()
+                                If conn.State <> ConnectionState.Closed Then conn.Close()
                                 msgError(ex)
                             End Try
                         End Using
@@ -188,7 +188,7 @@ Public MustInherit Class Tab_Artikel_Base
                                 conn.Close()
                                 ret = True
                             Catch ex As Exception
-                                If conn.State <> 0 Then conn.Close()
+                                If conn.State <> ConnectionState.Closed Then conn.Close()
                                 msgError(ex)
                             End Try
                         End Using

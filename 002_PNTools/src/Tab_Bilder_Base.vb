@@ -195,7 +195,7 @@ Public MustInherit Class Tab_Bilder_Base
                             conn.Close()
                             ret = True
                         Catch ex As Exception
-                            If conn.State <> 0 Then
+                            If conn.State <> ConnectionState.Closed Then
                                 conn.Close()
                             End If
                             msgError(ex)
@@ -236,7 +236,7 @@ Public MustInherit Class Tab_Bilder_Base
                             conn.Close()
                             ret = True
                         Catch ex As Exception
-                            If conn.State <> 0 Then
+                            If conn.State <> ConnectionState.Closed Then
                                 conn.Close()
                             End If
                             msgError(ex)
@@ -292,7 +292,7 @@ Public MustInherit Class Tab_Bilder_Base
                             conn.Close()
                             ret = True
                         Catch ex As Exception
-                            If conn.State <> 0 Then
+                            If conn.State <> ConnectionState.Closed Then
                                 conn.Close()
                             End If
                             msgError(ex)
@@ -334,7 +334,7 @@ Public MustInherit Class Tab_Bilder_Base
                             conn.Close()
                             ret = True
                         Catch ex As Exception
-                            If conn.State <> 0 Then
+                            If conn.State <> ConnectionState.Closed Then
                                 conn.Close()
                             End If
                             msgError(ex)
@@ -378,7 +378,7 @@ Public MustInherit Class Tab_Bilder_Base
                             conn.Close()
                             ret = True
                         Catch ex As Exception
-                            If conn.State <> 0 Then
+                            If conn.State <> ConnectionState.Closed Then
                                 conn.Close()
                             End If
                             msgError(ex)
@@ -406,7 +406,7 @@ Public MustInherit Class Tab_Bilder_Base
                             conn.Close()
                             ret = True
                         Catch ex As Exception
-                            If conn.State <> 0 Then
+                            If conn.State <> ConnectionState.Closed Then
                                 conn.Close()
                             End If
                             msgError(ex)

@@ -53,7 +53,7 @@ Public Class Tab_LfZahlAuftragSepaPos
                             conn.Close()
                             ret = True
                         Catch ex As Exception
-                            If conn.State <> 0 Then conn.Close()
+                            If conn.State <> ConnectionState.Closed Then conn.Close()
                             msgError(ex)
                         End Try
                     End Using
@@ -80,7 +80,7 @@ Public Class Tab_LfZahlAuftragSepaPos
                             conn.Close()
                             ret = True
                         Catch ex As Exception
-                            If conn.State <> 0 Then conn.Close()
+                            If conn.State <> ConnectionState.Closed Then conn.Close()
                             msgError(ex)
                         End Try
                     End Using

@@ -188,7 +188,7 @@ Module modDB
                                 ' Backticks are stripped so the reader is indexed by the bare
                                 ' column name. For example, "`Wert`" is looked up as "Wert".
                                 Field = Field.Replace("`", "")
-                                Table_GetValue2 = c_str((reader(Field)).ToString)
+                                Table_GetValue2 = reader(Field).ToString
                                 Exit While
                             End While
                             conn.Close()
@@ -224,7 +224,7 @@ Module modDB
                             Dim reader = command.ExecuteReader()
                             While reader.Read()
                                 Field = Field.Replace("`", "")
-                                Table_GetValue = c_str((reader(Field)).ToString)
+                                Table_GetValue = reader(Field).ToString
                                 Exit While
                             End While
                             connection.Close()

@@ -44,7 +44,6 @@ Public Class frmStart
     Private Function Start() As Boolean
         Dim RetVal As Boolean = False
         Try
-            Dim retsub As Boolean = False
 
             ' An unknown group runs nothing, so no result is written, yet the worker still
             ' completes and the program exits.
@@ -226,7 +225,7 @@ Public Class frmStart
 
 
             Dim cCmd = New Cmd05_FTP()
-            Dim r As New pnToolsResult()
+            Dim r As pnToolsResult
             r = cCmd.FTP_Dir(Server1, User1, Kennwort1, Folder1, "*.*")
 
             Msg.Text = r.par0 & ", " & r.par1 & ", " & r.par2
@@ -241,7 +240,7 @@ Public Class frmStart
         Try
 
             Dim cCmd = New Cmd05_FTP()
-            Dim r As New pnToolsResult()
+            Dim r As pnToolsResult
 
             r = cCmd.FTP_Delete("ftp://ftp.gutonlineplus.de",   'Server1: String,
                               "testuser2",         'User1: String, 
