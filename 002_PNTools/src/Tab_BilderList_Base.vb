@@ -2,7 +2,6 @@ Option Explicit On
 
 Imports MySql.Data.MySqlClient
 Imports System.Data.OleDb
-Imports sev.DTA.zDB
 
 ''' <summary>
 ''' List of picture records read from the Bilder table of the material database.
