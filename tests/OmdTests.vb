@@ -5,13 +5,13 @@ Public Class OmdTests
     ' (GC-Gruppe) with the client id/secret of its row plus the ini user/password, 903 has no OMD
     ' support. sGcSecret is the client secret stored for 902. Rows of sIdentNr are removed.
     Private Sub Arrange(sIdentNr As String, Optional sGcSecret As String = "gc-secret")
-        Const K As String = "<KRIPT_KEY>"
+        Const KriptKey As String = "<KRIPT_KEY>"
         Dim sUrl = "http://127.0.0.1:8091"
         SqlExec("adressen", "REPLACE INTO LF (LFNr, Kennzeichen, KundenNr, OMD_Support, OMD_Url, OMD_UrlToken, OMD_LFGrp, OMD_Client_ID, OMD_Client_Secret) VALUES " &
                 "(901, 'PN', 'K901', 1, @p0, @p1, '', '', ''), (902, 'GC', 'K902', 1, @p0, @p1, 'GC-Gruppe', @p2, @p3), (903, 'NO', '', 0, @p0, @p1, '', '', '')",
-                sUrl, sUrl & "/token", modAf.str_Verschluesseln("gc-client", K), modAf.str_Verschluesseln(sGcSecret, K))
-        WriteIni("[OMD]" & vbLf & "901_Benutzer=pntest" & vbLf & "901_Passwort=" & modAf.str_Verschluesseln("omd-secret", K) & vbLf &
-                 "902_Benutzer=gcuser" & vbLf & "902_Passwort=" & modAf.str_Verschluesseln("gcpass", K) & vbLf)
+                sUrl, sUrl & "/token", modAf.str_Verschluesseln("gc-client", KriptKey), modAf.str_Verschluesseln(sGcSecret, KriptKey))
+        WriteIni("[OMD]" & vbLf & "901_Benutzer=pntest" & vbLf & "901_Passwort=" & modAf.str_Verschluesseln("omd-secret", KriptKey) & vbLf &
+                 "902_Benutzer=gcuser" & vbLf & "902_Passwort=" & modAf.str_Verschluesseln("gcpass", KriptKey) & vbLf)
         SqlExec("hwini", "REPLACE INTO StdrdWerte (Feld, Wert) VALUES ('NettoZuschlag', '20'), ('MwSt2', '19')")
         SqlExec("material", "DELETE FROM Artikel WHERE IdentNr = @p0", sIdentNr)
         For Each t In {"ArtikelOMD", "ArtikelOMDPictures", "ArtikelOMDDocuments", "ArtikelOMDPackagingUnit"}
