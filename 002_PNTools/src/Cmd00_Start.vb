@@ -128,25 +128,25 @@ Public Class Cmd00_Start
     Private Function Start05_FTP() As Boolean
         Start05_FTP = False
         Try
-            Dim cmd1 As New Cmd05_FTP
+            Dim cmd5 As New Cmd05_FTP
             Dim res As pnToolsResult
             Select Case cEinst.sAction
                 Case "FTP_Dir" : ProBar1_Text = "FTP Verzeichnis lesen ..."
-                    res = cmd1.FTP_Dir(cEinst.FileArgs(4), cEinst.FileArgs(5), cEinst.FileArgs(6), cEinst.FileArgs(7), cEinst.FileArgs(8))
+                    res = cmd5.FTP_Dir(cEinst.FileArgs(4), cEinst.FileArgs(5), cEinst.FileArgs(6), cEinst.FileArgs(7), cEinst.FileArgs(8))
                     res.write()
                 Case "FTP_Download" : ProBar1_Text = "FTP Datei herunterladen ..."
                     ' CBool accepts "True", "False" or numeric text. Anything else throws, lands
                     ' in msgError, and no result is written.
-                    res = cmd1.FTP_Download(cEinst.FileArgs(4), cEinst.FileArgs(5), cEinst.FileArgs(6), cEinst.FileArgs(7), cEinst.FileArgs(8), cEinst.FileArgs(9), CBool(cEinst.FileArgs(10)))
+                    res = cmd5.FTP_Download(cEinst.FileArgs(4), cEinst.FileArgs(5), cEinst.FileArgs(6), cEinst.FileArgs(7), cEinst.FileArgs(8), cEinst.FileArgs(9), CBool(cEinst.FileArgs(10)))
                     res.write()
                 Case "FTP_Download_ByFilter" : ProBar1_Text = "FTP Datei herunterladen ..."
-                    res = cmd1.FTP_Download_ByFilter(cEinst.FileArgs(4), cEinst.FileArgs(5), cEinst.FileArgs(6), cEinst.FileArgs(7), cEinst.FileArgs(8), cEinst.FileArgs(9), CBool(cEinst.FileArgs(10)))
+                    res = cmd5.FTP_Download_ByFilter(cEinst.FileArgs(4), cEinst.FileArgs(5), cEinst.FileArgs(6), cEinst.FileArgs(7), cEinst.FileArgs(8), cEinst.FileArgs(9), CBool(cEinst.FileArgs(10)))
                     res.write()
                 Case "FTP_Upload" : ProBar1_Text = "FTP Datei hochladen ..."
-                    res = cmd1.FTP_Upload(cEinst.FileArgs(4), cEinst.FileArgs(5), cEinst.FileArgs(6), cEinst.FileArgs(7), cEinst.FileArgs(8), cEinst.FileArgs(9))
+                    res = cmd5.FTP_Upload(cEinst.FileArgs(4), cEinst.FileArgs(5), cEinst.FileArgs(6), cEinst.FileArgs(7), cEinst.FileArgs(8), cEinst.FileArgs(9))
                     res.write()
                 Case "FTP_Delete" : ProBar1_Text = "FTP Datei löschen ..."
-                    res = cmd1.FTP_Delete(cEinst.FileArgs(4), cEinst.FileArgs(5), cEinst.FileArgs(6), cEinst.FileArgs(7), cEinst.FileArgs(8))
+                    res = cmd5.FTP_Delete(cEinst.FileArgs(4), cEinst.FileArgs(5), cEinst.FileArgs(6), cEinst.FileArgs(7), cEinst.FileArgs(8))
                     res.write()
             End Select
         Catch ex As Exception
@@ -156,17 +156,17 @@ Public Class Cmd00_Start
     Private Function Start06_Json() As Boolean
         Start06_Json = False
         Try
-            Dim cmd1 As New Cmd06_Json
+            Dim cmd6 As New Cmd06_Json
             Dim res As pnToolsResult
             Select Case cEinst.sAction
                 Case "Json_2Xml"
                     Dim sFileJson As String = cEinst.FileArgs(4)
                     Dim sFileXml As String = cEinst.FileArgs(5)
                     Dim sRoot As String = cEinst.FileArgs(6)
-                    ' The return value and cmd1.Res are set by Json_2Xml. Res is written on both
+                    ' The return value and cmd6.Res are set by Json_2Xml. Res is written on both
                     ' success and failure.
-                    Start06_Json = cmd1.Json_2Xml(sFileJson, sFileXml, sRoot)
-                    res = cmd1.Res
+                    Start06_Json = cmd6.Json_2Xml(sFileJson, sFileXml, sRoot)
+                    res = cmd6.Res
                     res.write()
             End Select
         Catch ex As Exception
@@ -176,7 +176,7 @@ Public Class Cmd00_Start
     Private Function Start07_OMD() As Boolean
         Start07_OMD = False
         Try
-            Dim cmd1 As New Cmd07_OMD
+            Dim cmd7 As New Cmd07_OMD
             ' Created up front so Case Else can report an unsupported action. Groups above with no
             ' Case Else write nothing for an unknown action.
             Dim res As New pnToolsResult
@@ -188,19 +188,19 @@ Public Class Cmd00_Start
                     Dim sArtikelNr As String = cEinst.FileArgs(6)
                     Dim sDatapackage As String = cEinst.FileArgs(7)
                     Dim sRetXmlFile As String = cEinst.FileArgs(8)
-                    res = cmd1.OMD_GetByArtikelNr(sLFNr, sIdentNr, sArtikelNr, sDatapackage, sRetXmlFile)
+                    res = cmd7.OMD_GetByArtikelNr(sLFNr, sIdentNr, sArtikelNr, sDatapackage, sRetXmlFile)
                     res.write()
                 Case "OMD_GetPicture"
                     cEinst.Read_Weitere()
                     Dim sLFNr As String = cEinst.FileArgs(4)
                     Dim sPicGUID As String = cEinst.FileArgs(5)
-                    res = cmd1.OMD_GetPicture(sLFNr, sPicGUID)
+                    res = cmd7.OMD_GetPicture(sLFNr, sPicGUID)
                     res.write()
                 Case "OMD_GetDocument"
                     cEinst.Read_Weitere()
                     Dim sLFNr As String = cEinst.FileArgs(4)
                     Dim sGUID As String = cEinst.FileArgs(5)
-                    res = cmd1.OMD_GetDocument(sLFNr, sGUID)
+                    res = cmd7.OMD_GetDocument(sLFNr, sGUID)
                     res.write()
                 ' Unsupported actions still produce a result, with the text in ErrorMsg.
                 Case Else
@@ -214,7 +214,7 @@ Public Class Cmd00_Start
     Private Function Start08_CraftNote() As Boolean
         Start08_CraftNote = False
         Try
-            Dim cmd1 As New Cmd08_CraftNote
+            Dim cmd8 As New Cmd08_CraftNote
             Dim res As New pnToolsResult
             Select Case cEinst.sAction
                 ' An empty action matches here and writes no result. Every other action is
@@ -257,7 +257,7 @@ Public Class Cmd00_Start
         Start10_PDF = False
         Try
             Dim res As New pnToolsResult
-            Dim cmd1 As New Cmd10_PDF
+            Dim cmd10 As New Cmd10_PDF
             Select Case cEinst.sAction
                 Case "PDF_AddAttach"
                     Dim sFilePdf As String = cEinst.FileArgs(4)
@@ -266,11 +266,11 @@ Public Class Cmd00_Start
                     ' The integer is assigned to the enum without range checking, so an undefined
                     ' value is passed through to AddAttach.
                     Dim confo As PN_Tools.DynaPDF.TConformanceType = c_int(cEinst.FileArgs(7))
-                    res = cmd1.AddAttach(sFilePdf, sFileAttach, sFileSave, confo, cEinst.FileArgs(8))
+                    res = cmd10.AddAttach(sFilePdf, sFileAttach, sFileSave, confo, cEinst.FileArgs(8))
                     res.write()
                 Case "PDF_GetAttach"
                     Dim sFilePdf As String = cEinst.FileArgs(4)
-                    res = cmd1.getAttach(sFilePdf)
+                    res = cmd10.getAttach(sFilePdf)
                     res.write()
                 Case Else
                     res.ErrorMsg = cEinst.sAction & " nicht unterstützt!"
